@@ -11,11 +11,23 @@ Public Class ATRISKForm
     Public CrystalBallConv As Boolean
     Private NwName As String
     Private ext As String
+    ''' <summary>
+    ''' The running spreadsheet program. Where the runtime has no COM, CreateObject gives its one
+    ''' running instance.
+    ''' </summary>
+    Private Shared Function GetExcel() As Excel.Application
+        Try
+            Return CType(Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application"), Excel.Application)
+        Catch ex As NotImplementedException
+            Return CType(CreateObject("Excel.Application"), Excel.Application)
+        End Try
+    End Function
+
     Public Shared Function IsAllowed() As Boolean
 
         ' GetActiveObject throws if no Excel instance is running; only a missing active workbook
         ' is reported through the message box.
-        Dim MyOF As Excel.Application = CType(Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application"), Excel.Application)
+        Dim MyOF As Excel.Application = GetExcel()
 
         If (MyOF.ActiveWorkbook Is Nothing) Then
             MsgBox(Localization.GetLS("Open any existing Workbook to use ModelRisk Conversion Tools"))
@@ -28,7 +40,7 @@ Public Class ATRISKForm
     Private Sub convertBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles convertBtn.Click
         Activate()
 
-        Dim MyOF As Excel.Application = CType(Runtime.InteropServices.Marshal.GetActiveObject("excel.Application"), Excel.Application)
+        Dim MyOF As Excel.Application = GetExcel()
         Dim calcState As Excel.XlCalculation = MyOF.Calculation
         ' Manual calculation stays on for the whole conversion; calcState is put back once both
         ' branches have finished.
@@ -107,7 +119,7 @@ Public Class ATRISKForm
     Private Sub ATRISKForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Activate()
 
-        Dim MyOF As Excel.Application = CType(Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application"), Excel.Application)
+        Dim MyOF As Excel.Application = GetExcel()
 
         If (MyOF.ActiveWorkbook Is Nothing) Then
             MsgBox(Localization.GetLS("Open any existing Workbook to use ModelRisk Conversion Tools"))
@@ -202,7 +214,7 @@ Public Class ATRISKForm
         Activate()
 
         Try
-            Dim MyOF As Excel.Application = CType(System.Runtime.InteropServices.Marshal.GetActiveObject("excel.Application"), Excel.Application)
+            Dim MyOF As Excel.Application = GetExcel()
 
             If AtRiskConv = True Then
                 ' Any failure of the macro call, not only a missing file, ends in the same

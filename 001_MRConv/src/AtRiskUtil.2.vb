@@ -247,7 +247,7 @@ Partial Public Class AtRiskUtil
             Return True
         ElseIf rup Like "RiskMeanAbsDev(*".ToUpper() Then
             Return True
-        ElseIf rup Like "RiskStdeErrOfMean(*".ToUpper() Then
+        ElseIf rup Like "RiskStdErrOfMean(*".ToUpper() Then
             Return True
         ElseIf rup Like "RiskTarget(*".ToUpper() Then
             Return True
@@ -305,7 +305,7 @@ Partial Public Class AtRiskUtil
 
     ' MAIN entry point: convert one cell
     '================================
-    Public Function processCell(ByRef r As Microsoft.Office.Interop.Excel.Range, ByRef stringmap As StringMap, ByRef correlationmap As StringMap, tempMap As StringMap, ByRef isarr As Boolean, ByRef hasAtRisk As Boolean) As String
+    Public Function processCell(ByRef r As Microsoft.Office.Interop.Excel.Range, ByRef stringmap As StringMap, ByRef correlationmap As StringMap, tempMap As StringMap, Optional ByRef isarr As Boolean = False, Optional ByRef hasAtRisk As Boolean = False) As String
 
         Dim res As String = ""
         Dim nonAtRisk As String = ""

@@ -924,7 +924,7 @@ Partial Public Class AtRiskUtil
             stringmap.addElement("type", "dataсorrel")
             addStringParameter(stringmap, formula, 1, "range1")
             addStringParameter(stringmap, formula, 2, "range2")
-            addStringParameter(stringmap, formula, 3, "type")
+            addStringParameter(stringmap, formula, 3, "correltype")
             built = True
         End If
         If atriskDistr Like "RiskResample(*".ToUpper Then

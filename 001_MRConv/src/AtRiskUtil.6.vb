@@ -664,7 +664,7 @@ Partial Public Class AtRiskUtil
                 addArgument(formula, Nothing, stringmap.findElement("value").ToString())
                 addOptionalArgument(formula, Nothing, stringmap.findElement("simnumber"))
             Case "dataсorrel"
-                Dim [type] As Object = stringmap.findElement("type")
+                Dim [type] As Object = stringmap.findElement("correltype")
                 If IsNothing([type]) Then
                     Exit Select
                 End If

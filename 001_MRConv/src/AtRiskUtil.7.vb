@@ -5,7 +5,8 @@ Partial Public Class AtRiskUtil
 
     ''' <summary>
     ''' The "sixsigma" entry of stringmap wins. Otherwise the fourth argument of cell s's formula is
-    ''' used if it contains "Risk", and failing that tempmap's "ss" &amp; s entry.
+    ''' used if it contains "Risk", and failing that tempmap's "ss" entry of cell s, which is kept
+    ''' under the cell's relative address.
     ''' </summary>
     Public Function GetSixSigma(ByVal s As String, ByVal stringmap As StringMap, ByVal tempmap As StringMap) As String
 
@@ -15,7 +16,7 @@ Partial Public Class AtRiskUtil
                 GetSixSigma = CType(excelData.getCurrentWorksheet, Excel._Worksheet).Range(s).Formula.ToString
                 GetSixSigma = extractParameter(GetSixSigma, 4).ToString
             Else
-                GetSixSigma = tempmap.findElement("ss" & s).ToString
+                GetSixSigma = tempmap.findElement("ss" & CType(excelData.getCurrentWorksheet, Excel._Worksheet).Range(s).AddressLocal(False, False, Excel.XlReferenceStyle.xlA1)).ToString
             End If
         Else
             GetSixSigma = stringmap.findElement("sixsigma").ToString
@@ -303,7 +304,7 @@ Partial Public Class AtRiskUtil
     Public Sub addShift(ByRef map As StringMap, ByRef formula As String)
 
         Dim tmpParameter As String
-        Dim totalCumulativeShift As Integer
+        Dim totalCumulativeShift As String
         Dim p As Integer
         totalCumulativeShift = 0
         p = 1
@@ -734,7 +735,7 @@ Partial Public Class AtRiskUtil
                 Dim s As String
                 s = stringmap.findElement("corrMat").ToString
                 If s.Length > 0 Then
-                    If s(0) = "'" And s(1) <> "'" Then
+                    If s(0) = "'" AndAlso s(1) <> "'" Then
                         s = "'" & s
                     End If
                 End If

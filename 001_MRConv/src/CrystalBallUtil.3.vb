@@ -305,7 +305,7 @@ Partial Public Class CrystalBallUtil
     End Sub
 
     Sub createcorrelationdata(ByVal correlationMap As ThirdStringMap, _
-                              ByVal correlationPositions As StringMap)
+                              ByRef correlationPositions As StringMap)
         'This creates correlation data and plotting formulae
 
         Dim i As Integer

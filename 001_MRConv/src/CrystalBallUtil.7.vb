@@ -323,6 +323,9 @@ Partial Public Class CrystalBallUtil
                 End If
                 ' An index that matches none of these codes leaves MRFunction empty. The closing
                 ' steps at the end of the function still run on the empty string.
+                ' GetFore reads the forecast range on the active sheet, so the current worksheet is
+                ' activated before any capability case calls it.
+                excelData.getCurrentWorksheet.Activate()
                 Select Case currentsample
                     Case "1"
                         initFormula(MRFunction, "VoseCurrentSample")
@@ -374,9 +377,6 @@ Partial Public Class CrystalBallUtil
                     Case "50"
 
                         initFormula(MRFunction, "VoseSixSigmaCp")
-                        ' Only this capability case activates the current worksheet before calling
-                        ' GetFore. The other cases run with whichever sheet is already active.
-                        excelData.getCurrentWorksheet.Activate()
                         ' Each GetFore call receives the forecast range as text. Code 20 feeds the
                         ' Lower variants and code 21 feeds the Upper ones. i1, i2 and i3 are added
                         ' after the range in that order.

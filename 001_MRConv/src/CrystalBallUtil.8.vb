@@ -367,7 +367,7 @@ Partial Public Class CrystalBallUtil
             ' value of that cell on the same worksheet decides the statistic.
             comment = stringmap.findElement("index").ToString
             If Not IsNumeric(comment) Then
-                comment = r.Worksheet(comment).Value.ToString
+                comment = r.Worksheet.Range(comment).Value.ToString
             End If
 
             ' Only the index values listed here count as convertible. Any other value leaves found

@@ -1,0 +1,37 @@
+Imports Excel = Microsoft.Office.Interop.Excel
+
+''' <summary>
+''' Plays the spreadsheet program with the converter add-in loaded:
+''' Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball]
+''' It opens the workbook file in the spreadsheet stand-in, loads the Crystal Ball stand-in when
+''' asked, registers the help macro, opens the converter and runs until its last window closes.
+''' </summary>
+Module Host
+
+    Sub Main(ByVal args() As String)
+        If args.Length = 0 OrElse (args(0) <> "atrisk" And args(0) <> "crystalball") Then
+            Console.Error.WriteLine("usage: Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball]")
+            Environment.Exit(2)
+        End If
+
+        Dim app As New Excel.ApplicationClass()
+        For Each arg As String In args.Skip(1)
+            If arg = "--crystal-ball" Then
+                CrystalBall.AddIn.Load(app)
+            Else
+                app.Workbooks.Open(arg)
+            End If
+        Next
+        Excel.ApplicationClass.RegisterMacro("LantarioMRHelpLaunch",
+            Function(page) MsgBox("Help page asked for: " & page(0).ToString, MsgBoxStyle.Information))
+
+        MRConv.ConverterStart.Open(args(0) = "crystalball")
+
+        Dim idle As New Timer With {.Interval = 200}
+        AddHandler idle.Tick, Sub() If Application.OpenForms.Count = 0 Then Application.ExitThread()
+        idle.Start()
+        Application.Run()
+        Console.WriteLine("Status bar: " & app.StatusBar.ToString)
+    End Sub
+
+End Module
