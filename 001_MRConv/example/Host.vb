@@ -2,15 +2,16 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 ''' <summary>
 ''' Plays the spreadsheet program with the converter add-in loaded:
-''' Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball]
+''' Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball] [--no-help]
 ''' It opens the workbook file in the spreadsheet stand-in, loads the Crystal Ball stand-in when
-''' asked, registers the help macro, opens the converter and runs until its last window closes.
+''' asked, registers the help macro unless told not to, opens the converter and runs until its
+''' last window closes.
 ''' </summary>
 Module Host
 
     Sub Main(ByVal args() As String)
         If args.Length = 0 OrElse (args(0) <> "atrisk" And args(0) <> "crystalball") Then
-            Console.Error.WriteLine("usage: Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball]")
+            Console.Error.WriteLine("usage: Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball] [--no-help]")
             Environment.Exit(2)
         End If
 
@@ -18,12 +19,14 @@ Module Host
         For Each arg As String In args.Skip(1)
             If arg = "--crystal-ball" Then
                 CrystalBall.AddIn.Load(app)
-            Else
+            ElseIf arg <> "--no-help" Then
                 app.Workbooks.Open(arg)
             End If
         Next
-        Excel.ApplicationClass.RegisterMacro("LantarioMRHelpLaunch",
-            Function(page) MsgBox("Help page asked for: " & page(0).ToString, MsgBoxStyle.Information))
+        If Not args.Contains("--no-help") Then
+            Excel.ApplicationClass.RegisterMacro("LantarioMRHelpLaunch",
+                Function(page) MsgBox("Help page asked for: " & page(0).ToString, MsgBoxStyle.Information))
+        End If
 
         MRConv.ConverterStart.Open(args(0) = "crystalball")
 

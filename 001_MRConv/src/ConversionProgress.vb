@@ -43,25 +43,25 @@ Public Class ConversionProgress
     End Function
 
     Public Shared Sub SetWorksheetsCount(ByVal count As Integer)
-        Move(window?.worksheetsBar, count, 0)
+        SetBar(window?.worksheetsBar, count, 0)
     End Sub
 
     Public Shared Sub SetWorksheetIndex(ByVal index As Integer)
-        Move(window?.worksheetsBar, -1, index)
+        SetBar(window?.worksheetsBar, -1, index)
     End Sub
 
     Public Shared Sub SetCellsCount(ByVal count As Long)
-        Move(window?.cellsBar, count, 0)
+        SetBar(window?.cellsBar, count, 0)
     End Sub
 
     Public Shared Sub SetCellIndex(ByVal index As Long)
-        Move(window?.cellsBar, -1, index)
+        SetBar(window?.cellsBar, -1, index)
     End Sub
 
     ''' <summary>
     ''' Sets the bar's total (unless it is -1) and position, then repaints the window.
     ''' </summary>
-    Private Shared Sub Move(ByVal bar As ProgressBar, ByVal total As Long, ByVal position As Long)
+    Private Shared Sub SetBar(ByVal bar As ProgressBar, ByVal total As Long, ByVal position As Long)
         If bar Is Nothing Then Exit Sub
         If total >= 0 Then bar.Maximum = CInt(Math.Min(Math.Max(total, 1), Integer.MaxValue))
         bar.Value = CInt(Math.Min(Math.Max(position, 0), bar.Maximum))
