@@ -79,6 +79,8 @@ namespace Microsoft.Office.Interop.Excel
             int bang = text == null ? -1 : text.LastIndexOf('!');
             if (bang >= 0)
                 return wb.Sheets[Reference.SheetName(text.Substring(0, bang))].Range(text.Substring(bang + 1), Cell2);
+            Name name = text == null ? null : wb.Names.Find(text);
+            if (name != null) return name.RefersToRange;
             return ((Worksheet)wb.ActiveSheet).Range(Cell1, Cell2);
         }
 

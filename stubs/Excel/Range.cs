@@ -132,8 +132,7 @@ namespace Microsoft.Office.Interop.Excel
             set => SetEach((r, c) => ws.GetOrAdd(r, c).NumberFormat = value);
         }
 
-        public bool HasFormula => UsedPositions().Any() && UsedPositions().All(p => ws.Get(p.Row, p.Col).Formula != null)
-                                  && Count == UsedPositions().Count();
+        public bool HasFormula => Positions().All(p => ws.Get(p.Row, p.Col)?.Formula != null);
 
         void Set(int row, int col, object value, IFormatProvider culture)
         {
