@@ -45,8 +45,11 @@ namespace CrystalBall
             return (sheet, reference.Substring(bang + 1).Replace("$", "").ToUpperInvariant());
         }
 
-        static bool Same(string a, string b, string sheet) =>
-            Split(a, sheet).Sheet.Equals(Split(b, sheet).Sheet, StringComparison.OrdinalIgnoreCase) && Split(a, sheet).Cell == Split(b, sheet).Cell;
+        static bool Same(string a, string b, string sheet)
+        {
+            var (first, second) = (Split(a, sheet), Split(b, sheet));
+            return first.Sheet.Equals(second.Sheet, StringComparison.OrdinalIgnoreCase) && first.Cell == second.Cell;
+        }
 
         static object CreateReport(Application app, object[] args)
         {

@@ -27,8 +27,6 @@ namespace Microsoft.Office.Interop.Excel
 
         public string Name { get; set; }
 
-        public Range Cells => new Range(this, new Area(1, 1, Reference.MaxRow, Reference.MaxCol));
-
         /// <summary>The bounding box of the used cells; $A$1 on an empty sheet.</summary>
         public Range UsedRange
         {
