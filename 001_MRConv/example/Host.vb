@@ -5,7 +5,7 @@ Imports Excel = Microsoft.Office.Interop.Excel
 ''' Host.exe atrisk|crystalball [WORKBOOK] [--crystal-ball] [--no-help]
 ''' It opens the workbook file in the spreadsheet stand-in, loads the Crystal Ball stand-in when
 ''' asked, registers the help macro unless told not to, opens the converter and runs until its
-''' last window closes.
+''' last window closes, then prints the status bar and the workbooks still open.
 ''' </summary>
 Module Host
 
@@ -35,6 +35,14 @@ Module Host
         idle.Start()
         Application.Run()
         Console.WriteLine("Status bar: " & app.StatusBar.ToString)
+        For Each book As Excel.Workbook In app.Workbooks
+            Console.WriteLine(book.Name)
+            For Each sheet As Excel.Worksheet In book.Worksheets
+                For Each cell As Excel.Range In sheet.UsedRange
+                    If cell.Formula <> "" Then Console.WriteLine(sheet.Name & "!" & cell.AddressLocal(False, False) & vbTab & cell.Formula)
+                Next
+            Next
+        Next
     End Sub
 
 End Module
