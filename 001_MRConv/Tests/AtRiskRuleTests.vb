@@ -55,6 +55,7 @@ Public Class AtRiskRuleTests
         Assert.Equal("=VoseLoglogistic(4,3,,VoseShift(2.5+1))", Convert("=RiskLoglogistic(2.5,3,4,RiskShift(1))"))
         Assert.Equal("=VoseLoglogistic(4,3,,VoseShift(C1+1))", Convert("=RiskLoglogistic(C1,3,4,RiskShift(1))"))
         Assert.Equal("=VoseNormal(1,2,,VoseXBounds(0,5),VosePBounds(,0.9))", Convert("=RiskNormal(1,2,RiskTruncate(0,5),RiskTruncateP(,0.9))"))
+        Assert.Equal("=VoseInput(""a)b"")+VoseNormal(1,2)", Convert("=RiskNormal(1,2,RiskName(""a)b""))"))
     End Sub
 
     <Fact>
@@ -86,6 +87,8 @@ Public Class AtRiskRuleTests
         Assert.Equal("Deleted. Not necessary for model", map.findElement("comment"))
         Assert.Equal("=RiskNormalAlt(5%,1,95%,2)", Convert("=RiskNormalAlt(5%,1,95%,2)"))
         Assert.Equal("Consider using standard distribution parameters", map.findElement("comment"))
+        Assert.Equal("=RiskCopula(1,2)", Convert("=RiskCopula(1,2)"))
+        Assert.Equal("See LantarioCopulaXxx functions in CYDAZO", map.findElement("comment"))
     End Sub
 
     <Fact>

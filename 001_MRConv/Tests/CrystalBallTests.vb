@@ -75,7 +75,7 @@ Public Class CrystalBallTests
             Line("S!A1", "1"), Line("S!A2", "1"), Line("S!A3", "1"), Line("S!C1", "0.3"),
             Line("@CB", "Assumption", "S!A1", "X", "Normal", "Mean=0", "Std. Dev.=1"),
             Line("@CB", "Assumption", "S!A2", "Y", "Uniform", "Minimum=0", "Maximum=1"),
-            Line("@CB", "Assumption", "S!A3", "Z", "Poisson", "Rate=4"),
+            Line("@CB", "Assumption", "S!A3", "Z", "Minimum Extreme", "Likeliest=4", "Scale=1"),
             Line("@CB", "Correlation", "S!A1", "S!A2", "0.5"),
             Line("@CB", "Correlation", "S!A2", "S!A3", "C1"))
 
@@ -85,7 +85,7 @@ Public Class CrystalBallTests
                      {"B2", "C2", "D2", "B3", "C3", "D3", "B4", "C4", "D4"}.Select(Function(c) corr.Range(c).Formula.ToString))
         Assert.Equal("=vosevalidcorrmat($B$2:$D$4)", corr.Range("B8:D10").FormulaArray)
         Assert.Equal("=VoseCopulaMultiNormal($B$8:$D$10)", corr.Range("A6:C6").FormulaArray)
-        Assert.Equal({"=VoseNormal(0,1,MRCorrelation!$A$6)", "=VoseUniform(0,1,MRCorrelation!$B$6)", "=VosePoisson(4,MRCorrelation!$C$6)"},
+        Assert.Equal({"=VoseNormal(0,1,MRCorrelation!$A$6)", "=VoseUniform(0,1,MRCorrelation!$B$6)", "=VoseExtValueMin(4,1,MRCorrelation!$C$6)"},
                      {"A1", "A2", "A3"}.Select(Function(c) Formula(book, "S", c)))
     End Sub
 
@@ -99,11 +99,12 @@ Public Class CrystalBallTests
             Line("@CB", "Assumption", "S!A4", "D", "Discrete Uniform", "Minimum=C1", "Maximum=C2"),
             Line("@CB", "Assumption", "S!A5", "N", "Negative Binomial", "Probability=0.2", "Shape=3"),
             Line("@CB", "Assumption", "S!A6", "Y", "Yes-No", "Probability of Yes(1)=0.3"),
-            Line("@CB", "Assumption", "S!A7", "C", "Custom", "Value=1"))
+            Line("@CB", "Assumption", "S!A7", "C", "Custom", "Value=1"),
+            Line("@CB", "Assumption", "S!A8", "P", "BetaPERT", "Minimum=1", "Likeliest=2", "Maximum=4"))
 
         Assert.Equal({"=VoseExpon(1/4)", "=VoseLognormal(150-50,10,,VoseShift(50))", "=VoseStudent3(50,2*(6/(6-2))^(1/2),6)",
-                      "=VoseDUniform({2, 3, 4, 5})", "=VoseNegBin(3,0.2,,VoseShift(3))", "=VoseBernoulli(0.3)", "1"},
-                     {"A1", "A2", "A3", "A4", "A5", "A6", "A7"}.Select(Function(c) Formula(book, "S", c)))
+                      "=VoseDUniform({2, 3, 4, 5})", "=VoseNegBin(3,0.2,,VoseShift(3))", "=VoseBernoulli(0.3)", "1", "=VosePert(1,2,4)"},
+                     {"A1", "A2", "A3", "A4", "A5", "A6", "A7", "A8"}.Select(Function(c) Formula(book, "S", c)))
         Dim report As Excel.Worksheet = Sheet(book, "Conversion report")
         Assert.Equal("$A$7 Custom(1) Custom(1) Unable to convert", String.Join(" ", {"B8", "C8", "D8", "E8"}.Select(Function(c) report.Range(c).Text)))
     End Sub
@@ -126,12 +127,13 @@ Public Class CrystalBallTests
             Line("S!A1", "=CB.GetForeStatFN(B1,C1)"), Line("S!A2", "=CB.GetForeStatFN(B1,12)"),
             Line("S!A3", "=CB.GetForeStatFN(B1,58)"), Line("S!A4", "=CB.DiscreteUniform(C2,C3)*CB.Exponential(2)"),
             Line("S!A5", "=CB.Foo(1)"), Line("S!A6", "=CB.GetForeStatFN(B1,3)"),
+            Line("S!A7", "=CB.GetForeStatFN(B1,C9)"), Line("S!A8", "=CB.BetaPert(1,2,4)"),
             Line("@CB", "Forecast", "S!B1", "Out", "20=1", "21=9"), Line("@CB", "RunPreference", "54", "1.5"))
 
         Assert.Equal({"=VoseSixSigmaCpk(B1,1,9)", "=VoseSimMax(B1)-VoseSimMin(B1)",
                       "=-VoseNormal(0,1,VoseSixSigmaProbDefectShiftLower(B1,1,0)+VoseSixSigmaProbDefectShiftUpper(B1,9,0))-1.5",
-                      "=VoseDUniform({2, 3, 4})*VoseExpon(1/2)", "=CB.Foo(1)", "=CB.GetForeStatFN(B1,3)"},
-                     {"A1", "A2", "A3", "A4", "A5", "A6"}.Select(Function(c) Formula(book, "S", c)))
+                      "=VoseDUniform({2, 3, 4})*VoseExpon(1/2)", "=CB.Foo(1)", "=CB.GetForeStatFN(B1,3)", "=CB.GetForeStatFN(B1,C9)", "=VosePert(1,2,4)"},
+                     {"A1", "A2", "A3", "A4", "A5", "A6", "A7", "A8"}.Select(Function(c) Formula(book, "S", c)))
         Assert.Equal("=VoseOutput(""Out"")+B2*2", Formula(book, "S", "B1"))
     End Sub
 
@@ -143,6 +145,54 @@ Public Class CrystalBallTests
         Call New CrystalBallUtil(settings, New ExcelData(), App).startCrystalBallConversion()
 
         Assert.Equal({"100", "10", "=VoseOutput(""Revenue"")+B1*B2", "3"}, {"B1", "B2", "B5", "B8"}.Select(Function(c) Formula(book, "Model", c)))
+    End Sub
+
+    ''' <summary>
+    ''' A report as the add-in prints it over pages: a heading repeated with "(cont'd)" where a
+    ''' block goes on after a page break, and the last block ending the report.
+    ''' </summary>
+    <Fact>
+    Public Sub Report_ContinuedAfterAPageBreak_AndEndingInAnAssumption_IsReadWhole()
+        Dim book As Excel.Workbook = OpenBook(
+            Line("Model!B1", "100"), Line("Model!B2", "10"),
+            Line("Report!A1", "Crystal Ball Report - Full"), Line("Report!A3", "[BOOK.xlsx]Model"),
+            Line("Report!A5", "Assumption: Units"), Line("Report!J5", "Cell: B1"),
+            Line("Report!B7", "Normal distribution with parameters:"), Line("Report!C8", "Mean"), Line("Report!E8", "100"),
+            Line("Report!A9", "Assumption: Units (cont'd)"), Line("Report!C11", "Std. Dev."), Line("Report!E11", "5"),
+            Line("Report!B13", "Correlated with:"), Line("Report!C14", "Price (B2)"), Line("Report!H14", "-0.5"),
+            Line("Report!A16", "Assumption: Price"), Line("Report!J16", "Cell: B2"),
+            Line("Report!B18", "Uniform distribution with parameters:"), Line("Report!C19", "Minimum"), Line("Report!E19", "8"),
+            Line("Report!C20", "Maximum"), Line("Report!E20", "12"),
+            Line("Report!B22", "Correlated with:"), Line("Report!C23", "Units (B1)"), Line("Report!H23", "-0.5"))
+        Dim data As New ExcelData()
+        data.setInputWorkbook(book)
+        data.setConversionReportSheet(Sheet(book, "Report"))
+        Dim settings As New ConvertionSettings()
+        settings.setSkipAssumptions(True)
+        Dim util As New CrystalBallUtil(settings, data, App)
+        Assert.True(util.parsereport())
+
+        Assert.Equal({"=VoseNormal(100,5,MRCorrelation!$A$5)", "=VoseUniform(8,12,MRCorrelation!$B$5)"}, {"B1", "B2"}.Select(Function(c) Formula(book, "Model", c)))
+        Sheet(book, "Report").Range("A30").Value = "Forecast: Revenue (cont'd)"
+        Dim map As New StringMap()
+        map.addElement("reportrow", "30")
+        util.detectCategory(map)
+        Assert.Equal("forecast_c", map.findElement("category"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportSheetNumberStillInUse_IsSkipped_AndAFailedSaveIsShown_LeavingAlertsOn()
+        Dim book As Excel.Workbook = OpenBook(Line("#sheet", "Conversion report (1)"), Line("Model!B1", "=CB.Normal(10,2)"))
+        Dim folder As String = Path.GetDirectoryName(book.FullName)
+        Directory.CreateDirectory(Path.Combine(folder, "BOOK Converted.xlsx"))
+        Dim settings As New ConvertionSettings()
+        settings.setloadtoSheet(True)
+        settings.setConvertedName(Path.Combine(folder, "BOOK Converted"))
+        settings.setConvertedExt("xlsx")
+        Assert.Equal(1, MessageBoxesShownBy(Sub() Call New CrystalBallUtil(settings, New ExcelData(), App).startCrystalBallConversion()))
+
+        Assert.Equal("VoseNormal(10,2)", Sheet(book, "Conversion report (2)").Range("D2").Text)
+        Assert.True(App.DisplayAlerts)
     End Sub
 
     <Fact>

@@ -144,6 +144,21 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub ReportSheetNumberStillInUse_IsSkipped_AndFailuresAreShown_LeavingAlertsAndCalculationOn()
+        Dim book As Excel.Workbook = OpenBook("#sheet" & vbTab & "Conversion report (1)", "#sheet" & vbTab & "Sheet1", "Sheet1!A1" & vbTab & "=RiskNormal(0,1)")
+        Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(book.FullName), "BOOK Converted.xlsx"))
+        Sheet(book, "Sheet1").Activate()
+        Assert.Equal(1, MessageBoxesShownBy(Sub() Convert(False, False, True, False, True)))
+        Assert.Equal("VoseNormal(0,1)", Sheet(book, "Conversion report (2)").Range("D2").Text)
+        Assert.True(App.DisplayAlerts)
+
+        Sheet(book, "Sheet1").Activate()
+        Sheet(book, "Sheet1").Range("A2").Formula = "=RiskCpk(Z99)"
+        Assert.Equal(1, MessageBoxesShownBy(Sub() Convert(False, False, False, False, False)))
+        Assert.Equal(Excel.XlCalculation.xlCalculationAutomatic, App.Calculation)
+    End Sub
+
+    <Fact>
     Public Sub Help_AsksTheHostForThePageOfTheConversion()
         OpenBook("Sheet1!A1" & vbTab & "1")
         helpPages.Clear()

@@ -41,6 +41,24 @@ Public Module Spreadsheet
         Return Application.OpenForms.OfType(Of T)().FirstOrDefault()
     End Function
 
+    ''' <summary>
+    ''' Runs action, closing each message box that it shows, and returns how many it showed.
+    ''' </summary>
+    Public Function MessageBoxesShownBy(ByVal action As Action) As Integer
+        Dim shown As Integer = 0
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                       shown += 1
+                                       box.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        action()
+        timer.Dispose()
+        Return shown
+    End Function
+
     Public Sub CloseForms()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             f.Close()

@@ -110,6 +110,7 @@ Public Class ATRISKForm
             ' not leave it open.
             If Launcher.m_bUseProgress Then ConversionProgress.CloseProgressWindow()
 
+            MyOF.Calculation = calcState
             MyOF.ScreenUpdating = True
             MsgBox(ex.Message)
         End Try

@@ -820,75 +820,75 @@ Partial Public Class AtRiskUtil
             built = True
         End If
 
-        If formula Like "RiskCopula(*".ToUpper Then
+        If atriskDistr Like "RiskCopula(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioCopulaXxx functions in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskCopula(*".ToUpper Then
+        If atriskDistr Like "RiskCopula(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioCopulaXxx functions in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskFit(*".ToUpper Then
+        If atriskDistr Like "RiskFit(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See ModelRisk distribution fitting functions"))
-            built = True
+            built = False
         End If
         'time series functions
         '------------------------
-        If formula Like "RiskAPARCH(*".ToUpper Then
+        If atriskDistr Like "RiskAPARCH(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeAPARCH function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskAR1(*".ToUpper Then
+        If atriskDistr Like "RiskAR1(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeAR1 function in ModelRisk"))
             built = False
         End If
-        If formula Like "RiskAR2(*".ToUpper Then
+        If atriskDistr Like "RiskAR2(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeAR2 function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskARCH(*".ToUpper Then
+        If atriskDistr Like "RiskARCH(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeARCH function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskARMA(*".ToUpper Then
+        If atriskDistr Like "RiskARMA(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeARMA function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskEGARCH(*".ToUpper Then
+        If atriskDistr Like "RiskEGARCH(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeEGARCH function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskGARCH(*".ToUpper Then
+        If atriskDistr Like "RiskGARCH(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeGARCH function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskGBM(*".ToUpper Then
+        If atriskDistr Like "RiskGBM(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeGBM function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskGBMJD(*".ToUpper Then
+        If atriskDistr Like "RiskGBMJD(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeGBMAJ function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskBMMR(*".ToUpper Then
+        If atriskDistr Like "RiskBMMR(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeGBMVR function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskBMMRJD(*".ToUpper Then
+        If atriskDistr Like "RiskBMMRJD(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeGBMAJVR function in ModelRisk"))
             built = False
         End If
-        If formula Like "RiskGBMSeasonal(*".ToUpper Then
+        If atriskDistr Like "RiskGBMSeasonal(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeSeasonalGBM function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskMA1(*".ToUpper Then
+        If atriskDistr Like "RiskMA1(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeMA1 function in ModelRisk"))
-            built = True
+            built = False
         End If
-        If formula Like "RiskMA2(*".ToUpper Then
+        If atriskDistr Like "RiskMA2(*".ToUpper Then
             stringmap.addElement("comment", Localization.GetLS("See LantarioTimeMA2 function in ModelRisk"))
-            built = True
+            built = False
         End If
         ' These list checks come after all the specific matches and force built to False. A name
         ' that matched above and also appears in a list therefore ends up unconverted, even though

@@ -370,9 +370,9 @@ Partial Public Class AtRiskUtil
                     mainfunction = mainfunction.Substring(0, mainfunction.LastIndexOf(")"))
                     ' The bounds run from the deductible to deductible plus limit. For example,
                     ' deduct 100 and limit 500 give VoseXBounds over 100 to 100+500, which is 600,
-                    ' and the next line adds VoseShift(-500).
+                    ' and the next line adds VoseShift(-100), so the payout runs from 0 to 500.
                     mainfunction += qw + "VoseXBounds(" + ded.ToString() + qw + ded.ToString() + "+" + lim.ToString() + ")" + qw
-                    mainfunction += "VoseShift(-" + lim.ToString() + "))"
+                    mainfunction += "VoseShift(-" + ded.ToString() + "))"
                 End If
                 addArgument(formula, Nothing, mainfunction)
             Case "splice"

@@ -126,12 +126,12 @@ Partial Public Class AtRiskUtil
                     End If
                 End If
 
-                If Mid(formula, 1, 1) = "(" Then
+                If Mid(formula, 1, 1) = "(" And modeCnt = False Then
                     s = True
                     depth = depth + 1
                 End If
 
-                If Mid(formula, 1, 1) = ")" Then
+                If Mid(formula, 1, 1) = ")" And modeCnt = False Then
                     depth = depth - 1
                 End If
 

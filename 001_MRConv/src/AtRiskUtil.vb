@@ -41,7 +41,7 @@ Partial Public Class AtRiskUtil
         fitFunctionsList = New List(Of String) From {"RiskFit(*", "RiskFitDistribution(*", "RiskFitStatistic(*", _
                                                         "RiskFitParameter(*"}
         projectFunctionsList = New List(Of String) From {"RiskProjectAddDelay(*", "RiskProjectAddCost(*", _
-                                                        "RiskProjectRemoveTask(*", "RiskProjectResourceAdd(*", "RiskProjectResourceRemove(*", "RiskProjectResoourceUse(*"}
+                                                        "RiskProjectRemoveTask(*", "RiskProjectResourceAdd(*", "RiskProjectResourceRemove(*", "RiskProjectResourceUse(*"}
         tsFunctionsList = New List(Of String) From {"RiskTSTransform(*", "RiskTSIntegrate(*", _
                                                         "RiskTSSeasonality(*", "RiskTSSync(*"}
         deletedFunctionsList = New List(Of String) From {"RiskCategory(*", "RiskConvergence(*", _

@@ -203,9 +203,9 @@ Partial Public Class CrystalBallUtil
         correlationfound = False
 
         ' Column A stays empty on every row inside the current block, so the loop stops at the
-        ' next heading. On exit reportrow is the last row of the block, and the caller's increment
-        ' moves onto that heading.
-        Do While collectdata.Offset(map.findElement("reportrow"), 0).Text.ToString = ""
+        ' next heading, or at the last used row when the block ends the report. On exit reportrow
+        ' is the last row of the block, and the caller's increment moves onto that heading.
+        Do While CInt(map.findElement("reportrow")) < CInt(map.findElement("lastusedrow")) AndAlso collectdata.Offset(map.findElement("reportrow"), 0).Text.ToString = ""
 
             ' The marker is compared with the localized label plus a colon, so the report must be
             ' in the current localization's language.
@@ -403,13 +403,14 @@ Partial Public Class CrystalBallUtil
 
         'Remove cont section for better report matrix
         Do While i <= detectLastRow()
-            If endsWith(reportsheet.Range("A1").Offset(i, 0).ToString, "(cont'd)") Then
+            If endsWith(reportsheet.Range("A1").Offset(i, 0).Text.ToString, "(cont'd)") Then
                 ' Alerts are off only around the deletions, so Excel shows no prompt while rows
                 ' are removed.
                 xlApp.DisplayAlerts = False
                 reportsheet.Range("A1").Offset(i, 0).EntireRow.Delete()
                 'Remove rows that are left empty in case the number of assumptions changes
                 'between source file and destination file
+                foundcontlables = True
                 For Each c As Excel.Range In reportsheet.Range("A1").Offset(i, 0).EntireRow
                     If c.Text.ToString <> "" Then
                         foundcontlables = False
@@ -507,7 +508,7 @@ Partial Public Class CrystalBallUtil
 
         If startsWith(rowcontent, "Forecast:") Then
             If isContinuation(map) Then
-                map.addElement("category", "forecast")
+                map.addElement("category", "forecast_c")
             Else
                 map.addElement("category", "forecast")
             End If

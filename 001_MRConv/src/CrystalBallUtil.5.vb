@@ -50,6 +50,7 @@ Partial Public Class CrystalBallUtil
                 initFormula(uformula, "=VoseExtValueMin")
                 addArgument(uformula, Nothing, "Likeliest", argumentMap, referenceMap, support)
                 addArgument(uformula, Nothing, "Scale", argumentMap, referenceMap, support)
+                addMRcorrelation(uformula, map, assumptionMap, correlationPositions)
             Case "Logistic"
                 initFormula(uformula, "=VoseLogistic")
                 addArgument(uformula, Nothing, "Mean", argumentMap, referenceMap, support)
@@ -128,9 +129,9 @@ Partial Public Class CrystalBallUtil
                     addMRShift(uformula, argumentMap)
                 End If
             Case "BetaPERT"
-                '"=VoseTriangle(30,-120,300,)"
-                'VoseTriangle(min,likeliest, max,...)
-                initFormula(uformula, "=VoseTriangle")
+                '"=VosePert(30,-120,300,)"
+                'VosePert(min,likeliest, max,...)
+                initFormula(uformula, "=VosePert")
                 addArgument(uformula, Nothing, "Minimum", argumentMap, referenceMap, support)
                 addArgument(uformula, Nothing, "Likeliest", argumentMap, referenceMap, support)
                 addArgument(uformula, Nothing, "Maximum", argumentMap, referenceMap, support)

@@ -50,8 +50,8 @@ Partial Public Class CrystalBallUtil
                 addArgument(MRFunction, Nothing, arg)
 
             Case "betapert"
-                'Triangular distribution
-                initFormula(MRFunction, "VoseTriangle")
+                'PERT distribution
+                initFormula(MRFunction, "VosePert")
 
                 arg = stringmap.findElement("min").ToString
                 addArgument(MRFunction, Nothing, arg)

@@ -23,11 +23,11 @@ Partial Public Class CrystalBallUtil
                         inQuotes = True
                     End If
                 End If
-                If Mid(formula, 1, 1) = "(" Then
+                If Mid(formula, 1, 1) = "(" And Not inQuotes Then
                     foundOpenParen = True
                     parenlevel += 1
                 End If
-                If Mid(formula, 1, 1) = ")" Then
+                If Mid(formula, 1, 1) = ")" And Not inQuotes Then
                     parenlevel -= 1
                 End If
                 ' foundOpenParen keeps the loop going through the text before the first "(", while
@@ -515,7 +515,14 @@ Partial Public Class CrystalBallUtil
                     ' call recognised.
                     stringmap.addElement("notProcessed", "true")
 
-                    formula = convertCBCellF(r, stringmap)
+                    Try
+                        formula = convertCBCellF(r, stringmap)
+                    Catch ex As Exception
+                        ' A formula that cannot be read is kept and reported as not converted,
+                        ' and the rest of the range is still converted.
+                        formula = CStr(r.Formula)
+                        stringmap.addElement("notProcessed", "true")
+                    End Try
 
                     reportItem.oldformula = ""
                     reportItem.newformula = formula

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 
 Partial Public Class CrystalBallUtil
 
@@ -98,6 +99,10 @@ Partial Public Class CrystalBallUtil
                     If ws.Name Like GetLS("Conversion report") & "*" Then counter += 1
                 Next
                 If counter > 0 Then
+                    ' A number still in use, after an earlier report sheet was deleted, is skipped.
+                    While newbook.Worksheets.Cast(Of Microsoft.Office.Interop.Excel.Worksheet).Any(Function(sh) sh.Name = GetLS("Conversion report") & " (" & counter.ToString & ")")
+                        counter += 1
+                    End While
                     wsResult.Name = GetLS("Conversion report") & " (" & counter.ToString & ")"
                 Else
                     wsResult.Name = GetLS("Conversion report")
@@ -185,6 +190,7 @@ Partial Public Class CrystalBallUtil
                     newbook.SaveAs(convertionSettings.getConvertedName() & "." & convertionSettings.getConvertedExt())
                     xlApp.DisplayAlerts = True
                 Catch ex As Exception
+                    xlApp.DisplayAlerts = True
                     MsgBox(ex.Message)
                 End Try
 

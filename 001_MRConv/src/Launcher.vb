@@ -1,5 +1,6 @@
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Excel
+Imports System.Linq
 
 ''' <summary>
 ''' Drives one conversion run. It picks the sheets, converts each formula cell through AtRiskUtil,
@@ -339,6 +340,10 @@ Public Class Launcher
                     If xlws.Name Like Localization.GetLS("Conversion report") & "*" Then importCounter += 1
                 Next
                 If importCounter > 0 Then
+                    ' A number still in use, after an earlier report sheet was deleted, is skipped.
+                    While convsheet.Worksheets.Cast(Of Worksheet).Any(Function(sh) sh.Name = Localization.GetLS("Conversion report") & " (" & importCounter.ToString & ")")
+                        importCounter += 1
+                    End While
                     ws.Name = Localization.GetLS("Conversion report") & " (" & importCounter.ToString & ")"
                 Else
                     ws.Name = Localization.GetLS("Conversion report")
@@ -389,6 +394,7 @@ Public Class Launcher
                     convsheet.SaveAs(settings.getConvertedName() & "." & settings.getConvertedExt())
                     xlApp.DisplayAlerts = True
                 Catch ex As Exception
+                    xlApp.DisplayAlerts = True
                     MsgBox(ex.Message)
                 End Try
             End If

@@ -4,10 +4,11 @@ Imports System.Text
 Public Class Localization
 
     ''' <summary>
-    ''' Cache of key/translation pairs. LoadStrings fills it, and GetLS reloads it only while it is
-    ''' empty.
+    ''' Cache of key/translation pairs. LoadStrings fills it, and GetLS reloads it while it is empty
+    ''' or holds another language than the one set now.
     ''' </summary>
     Public Shared dictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
+    Private Shared loadedLanguage As String
     Public Shared language As String = "English"
     ''' <summary>
     ''' GetLS replaces the other product name with this one in every string it returns.
@@ -58,6 +59,7 @@ Public Class Localization
         ach(1) = System.Convert.ToChar(10)
 
         localePath = My.Application.Info.DirectoryPath & "\Localization\" & language & ".lng"
+        loadedLanguage = language
         ' Peek makes the reader detect a byte order mark. CurrentEncoding then holds the detected
         ' encoding, or UTF-8 if there is none.
         Dim sr As New StreamReader(localePath, System.Text.Encoding.UTF8, True)
@@ -114,7 +116,8 @@ Public Class Localization
         If language <> "English" Then
             Dim value As String = ""
 
-            If dictionary Is Nothing Or dictionary.Count = 0 Then
+            If dictionary Is Nothing Or dictionary.Count = 0 Or loadedLanguage <> language Then
+                dictionary.Clear()
                 LoadStrings()
             End If
 

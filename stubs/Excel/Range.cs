@@ -62,7 +62,10 @@ namespace Microsoft.Office.Interop.Excel
         public Range Offset([Optional] object RowOffset, [Optional] object ColumnOffset)
         {
             int dr = Int(RowOffset), dc = Int(ColumnOffset);
-            return new Range(ws, Areas.Select(a => new Area(a.R1 + dr, a.C1 + dc, a.R2 + dr, a.C2 + dc)).ToList(), Kind.Cells);
+            var areas = Areas.Select(a => new Area(a.R1 + dr, a.C1 + dc, a.R2 + dr, a.C2 + dc)).ToList();
+            if (areas.Any(a => a.R1 < 1 || a.C1 < 1 || a.R2 > Reference.MaxRow || a.C2 > Reference.MaxCol))
+                throw new COMException("Method 'Offset' of object 'Range' failed");
+            return new Range(ws, areas, Kind.Cells);
         }
 
         static int Int(object o) => o == null || o is System.Reflection.Missing ? 0 : Convert.ToInt32(o);

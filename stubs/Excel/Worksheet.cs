@@ -25,7 +25,19 @@ namespace Microsoft.Office.Interop.Excel
             Name = name;
         }
 
-        public string Name { get; set; }
+        string name;
+
+        /// <summary>Refused, as by the program, when another sheet of the workbook has the name.</summary>
+        public string Name
+        {
+            get => name;
+            set
+            {
+                if (Book.Sheets.Items.Any(s => s != this && string.Equals(s.Name, value, StringComparison.OrdinalIgnoreCase)))
+                    throw new COMException("That name is already taken: " + value);
+                name = value;
+            }
+        }
 
         /// <summary>The bounding box of the used cells; $A$1 on an empty sheet.</summary>
         public Range UsedRange
