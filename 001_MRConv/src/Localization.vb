@@ -59,6 +59,8 @@ Public Class Localization
         ach(1) = System.Convert.ToChar(10)
 
         localePath = My.Application.Info.DirectoryPath & "\Localization\" & language & ".lng"
+        ' Entries of a language loaded before are dropped, so they cannot win over this one's.
+        dictionary.Clear()
         loadedLanguage = language
         ' Peek makes the reader detect a byte order mark. CurrentEncoding then holds the detected
         ' encoding, or UTF-8 if there is none.
@@ -117,7 +119,6 @@ Public Class Localization
             Dim value As String = ""
 
             If dictionary Is Nothing Or dictionary.Count = 0 Or loadedLanguage <> language Then
-                dictionary.Clear()
                 LoadStrings()
             End If
 

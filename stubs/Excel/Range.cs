@@ -63,7 +63,7 @@ namespace Microsoft.Office.Interop.Excel
         {
             int dr = Int(RowOffset), dc = Int(ColumnOffset);
             var areas = Areas.Select(a => new Area(a.R1 + dr, a.C1 + dc, a.R2 + dr, a.C2 + dc)).ToList();
-            if (areas.Any(a => a.R1 < 1 || a.C1 < 1 || a.R2 > Reference.MaxRow || a.C2 > Reference.MaxCol))
+            if (!areas.All(Reference.OnSheet))
                 throw new COMException("Method 'Offset' of object 'Range' failed");
             return new Range(ws, areas, Kind.Cells);
         }
@@ -239,8 +239,10 @@ namespace Microsoft.Office.Interop.Excel
             if (r1 == 0) { r1 = 1; r2 = MaxRow; }
             if (c1 == 0) { c1 = 1; c2 = MaxCol; }
             area = new Area(Math.Min(r1, r2), Math.Min(c1, c2), Math.Max(r1, r2), Math.Max(c1, c2));
-            return area.R1 >= 1 && area.C1 >= 1 && area.R2 <= MaxRow && area.C2 <= MaxCol;
+            return OnSheet(area);
         }
+
+        public static bool OnSheet(Area a) => a.R1 >= 1 && a.C1 >= 1 && a.R2 <= MaxRow && a.C2 <= MaxCol;
 
         static bool Part(string s, out int row, out int col)
         {
