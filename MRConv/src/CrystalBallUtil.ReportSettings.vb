@@ -1,5 +1,3 @@
-Imports MRConv.wx
-Imports MRConv.TreeViewExtensions
 Imports Xl = Microsoft.Office.Interop.Excel
 
 Partial Public Class CrystalBallUtil
