@@ -12,11 +12,11 @@ Partial Public Class AtRiskUtil
 
 
         If stringmap.findElement("sixsigma").ToString = "" Then
-            If InStr(CType(excelData.getCurrentWorksheet, Excel._Worksheet).Range(s).Formula.ToString, "Risk") > 0 Then
-                GetSixSigma = CType(excelData.getCurrentWorksheet, Excel._Worksheet).Range(s).Formula.ToString
+            If InStr(excelData.getCurrentWorksheet.Range(s).Formula.ToString, "Risk") > 0 Then
+                GetSixSigma = excelData.getCurrentWorksheet.Range(s).Formula.ToString
                 GetSixSigma = extractParameter(GetSixSigma, 4).ToString
             Else
-                GetSixSigma = tempmap.findElement("ss" & CType(excelData.getCurrentWorksheet, Excel._Worksheet).Range(s).AddressLocal(False, False, Excel.XlReferenceStyle.xlA1)).ToString
+                GetSixSigma = tempmap.findElement("ss" & excelData.getCurrentWorksheet.Range(s).AddressLocal(False, False, Excel.XlReferenceStyle.xlA1)).ToString
             End If
         Else
             GetSixSigma = stringmap.findElement("sixsigma").ToString
@@ -35,7 +35,7 @@ Partial Public Class AtRiskUtil
 
         ' V100 is a scratch cell: the Risk text is placed there so processCell can work on a real
         ' cell.
-        c = CType(excelData.getCorrelationSheet, Excel._Worksheet).Range("V100")
+        c = excelData.getCorrelationSheet.Range("V100")
 
         ' Any num other than 1 selects "dist2".
         If num = 1 Then
@@ -58,7 +58,7 @@ Partial Public Class AtRiskUtil
             ' address. Its formula, minus the first character (the "=" of a formula), replaces
             ' dist.
             If InStr(dist.ToUpper, "Risk".ToUpper) = 0 And InStr(dist.ToUpper, "Vose".ToUpper) = 0 And InStr(dist, "+") = 0 And InStr(dist, "-") = 0 And InStr(dist, "*") = 0 And InStr(dist, "/") = 0 Then
-                dist = Mid(CType(excelData.getCurrentWorksheet, Excel._Worksheet).Range(dist).Formula.ToString, 2)
+                dist = Mid(excelData.getCurrentWorksheet.Range(dist).Formula.ToString, 2)
             End If
 
 
@@ -577,13 +577,13 @@ Partial Public Class AtRiskUtil
                 ' addCorrelationName does it, so the map key matches "corrMat".
                 If lexist = False And Not IsNumeric(name) Then
                     Try
-                        refersToRange = CType(workSheet, Excel._Worksheet).Range(name)
+                        refersToRange = workSheet.Range(name)
                     Catch ex As Exception
                         lexist2 = False
                     End Try
                     If lexist2 = False Then
                         Try
-                            refersToRange = CType(excelData.getMasterWorkbook.Application, Excel._Application).Range(name)
+                            refersToRange = excelData.getMasterWorkbook.Application.Range(name)
                             lexist2 = True
                         Catch ex As Exception
                             lexist2 = False
@@ -636,7 +636,7 @@ Partial Public Class AtRiskUtil
                 name = extractParameter(tmpParameter, 2).ToString
                 ' A non-numeric index is read as the value of that cell on the current worksheet.
                 If Not IsNumeric(name) Then
-                    name = CType(workSheet, Excel._Worksheet).Range(name).Value.ToString
+                    name = workSheet.Range(name).Value.ToString
                 End If
                 map.addElement("corrIndex", name) : Exit Sub
             End If
@@ -721,15 +721,15 @@ Partial Public Class AtRiskUtil
                 targetOffset = CType(correlationmap.findElement(name), Integer) - 1
             End If
             If totalOffset > 0 Then
-                tmpRange = CType(workSheet, Excel._Worksheet).Range("A1").Offset(totalOffset, 0)
+                tmpRange = workSheet.Range("A1").Offset(totalOffset, 0)
             Else
-                tmpRange = CType(workSheet, Excel._Worksheet).Range("A1")
+                tmpRange = workSheet.Range("A1")
             End If
 
             Dim tmpRange0 As Excel.Range
 
             tmpRange0 = tmpRange
-            tmpRange = CType(workSheet, Excel._Worksheet).Range(tmpRange0, tmpRange.Offset(0, targetOffset))
+            tmpRange = workSheet.Range(tmpRange0, tmpRange.Offset(0, targetOffset))
             ' A row that already holds a VoseCopulaMultiNormal array formula is not overwritten.
             If CType(tmpRange.FormulaArray, String).IndexOf("VoseCopulaMultiNormal") = -1 Then
                 Dim s As String
@@ -778,16 +778,16 @@ Partial Public Class AtRiskUtil
                 targetOffset = CType(correlationmap.findElement(name), Integer)
             End If
             If totalOffset > 0 Then
-                tmpRange = CType(workSheet, Excel._Worksheet).Range("A1").Offset(totalOffset, 0)
+                tmpRange = workSheet.Range("A1").Offset(totalOffset, 0)
             Else
-                tmpRange = CType(workSheet, Excel._Worksheet).Range("A1")
+                tmpRange = workSheet.Range("A1")
             End If
 
             Dim tmpRange0 As Excel.Range
 
             tmpRange0 = tmpRange
 
-            tmpRange = CType(workSheet, Excel._Worksheet).Range(tmpRange0, tmpRange.Offset(0, targetOffset))
+            tmpRange = workSheet.Range(tmpRange0, tmpRange.Offset(0, targetOffset))
 
             tmpRange.FormulaArray = (stringmap.findElement("corrCoeff"))
             ' RiskIndepC stores index 1 and RiskDepC index 2, so the two refer to the first and

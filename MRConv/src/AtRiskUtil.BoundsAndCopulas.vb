@@ -36,7 +36,7 @@ Partial Public Class AtRiskUtil
     ''' </summary>
     Public Sub createMRCopulas()
 
-        Dim workSheet As Excel._Worksheet = excelData.getCorrelationSheet()
+        Dim workSheet As Excel.Worksheet = excelData.getCorrelationSheet()
         Dim used As Excel.Range = excelData.getCorrelationSheet().UsedRange
 
         For row As Integer = used.Row To used.Row + used.Rows.Count - 1

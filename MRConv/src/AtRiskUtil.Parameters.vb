@@ -7,7 +7,7 @@ Partial Public Class AtRiskUtil
 
             Exit Sub
         End If
-        map.addElement(name, extractParameter(formula.ToString, param).ToString)
+        map.addElement(name, extractParameter(formula, param).ToString)
 
 
     End Sub
@@ -18,17 +18,17 @@ Partial Public Class AtRiskUtil
     Public Sub addUnits(ByRef map As StringMap, ByRef formula As String, ByVal isMakeInput As Boolean)
         Dim temp As String
         Dim counter As Integer = 1
-        temp = extractParameter(formula.ToString, counter).ToString
+        temp = extractParameter(formula, counter).ToString
         Dim numberOfParams As Integer
         If Not isMakeInput Then
             numberOfParams = totalNumberOfParameters(formula)
 
             For counter = 1 To numberOfParams
-                temp = extractParameter(formula.ToString, counter).ToString
+                temp = extractParameter(formula, counter).ToString
 
                 chopSymbol(temp, " ")
                 If startsWith(temp, "RiskUnits(") Then
-                    map.addElement("units", extractParameter(temp.ToString, 1).ToString)
+                    map.addElement("units", extractParameter(temp, 1).ToString)
 
                     ' Only the first RiskUnits( argument is recorded; later ones are ignored.
                     Exit For
@@ -39,11 +39,11 @@ Partial Public Class AtRiskUtil
             numberOfParams = totalNumberOfParameters(formula)
 
             For counter = 1 To numberOfParams
-                temp = extractParameter(formula.ToString, counter).ToString
+                temp = extractParameter(formula, counter).ToString
 
                 chopSymbol(temp, " ")
                 If startsWith(temp, "RiskUnits(") Then
-                    map.addElement("inputunits", extractParameter(temp.ToString, 1).ToString)
+                    map.addElement("inputunits", extractParameter(temp, 1).ToString)
 
                     Exit For
                 End If
