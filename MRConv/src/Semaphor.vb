@@ -15,7 +15,6 @@ Public Class Semaphor
     End Sub
 
     Public Function getState() As Boolean
-        Dim t As Boolean = state
-        Return t
+        Return state
     End Function
 End Class

@@ -15,8 +15,7 @@ Public Class StringMap
         mapSize = sz
     End Sub
     Public Function getSize() As Integer
-        Dim t As Integer = mapSize
-        Return t
+        Return mapSize
     End Function
     ''' <summary>
     ''' Adding an existing name replaces its value and keeps its index. A new name is appended at

@@ -90,14 +90,12 @@ Public Class ThirdStringMap
     ''' i runs from 1 to getSize. Use it with getSecondKey at the same index to get the full pair.
     ''' </summary>
     Public Function getFirstKey(ByVal i As Integer) As String
-        Dim temp As String = nameListA(i)
-        Return temp
+        Return nameListA(i)
     End Function
 
 
     Public Function getSecondKey(ByVal i As Integer) As String
-        Dim temp As String = nameListB(i)
-        Return temp
+        Return nameListB(i)
     End Function
 
 End Class

@@ -47,7 +47,7 @@ namespace XLstatLicenseManager.Models
             // Restart the background process.
             try
             {
-                var proc = Process.Start(mExePath, "/Icon");
+                Process.Start(mExePath, "/Icon");
             }
             catch
             {
