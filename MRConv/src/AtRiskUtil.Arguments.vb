@@ -150,7 +150,7 @@ Partial Public Class AtRiskUtil
 
     ''' <summary>
     ''' Returns argument number param (1-based) of the first parenthesised call in formula, keeping
-    ''' its nested calls, braces and quoted text intact. Only a qw character outside quotes,
+    ''' its nested calls, braces and quoted text intact. Only a listSeparator character outside quotes,
     ''' parentheses and braces separates arguments. Returns "" when there is no "(" or fewer than
     ''' param arguments. An argument that exists but is empty comes back as " ", so callers can tell
     ''' the two cases apart.
@@ -205,10 +205,10 @@ Partial Public Class AtRiskUtil
                     cnt = cnt - 1
                 End If
 
-                ' Only a qw at top level moves to the next argument. One inside braces, as in an
+                ' Only a listSeparator at top level moves to the next argument. One inside braces, as in an
                 ' array constant, is copied as part of the argument below.
                 If modeCnt = False And depth = 0 And cnt = 0 Then
-                    If Mid(formula, l, 1) = qw Then
+                    If Mid(formula, l, 1) = listSeparator Then
                         varCnt = varCnt + 1
                     End If
                 End If
@@ -233,12 +233,12 @@ Partial Public Class AtRiskUtil
                             extractParameter = extractParameter & Mid(formula, l, 1)
                         End If
                     Else
-                        If Mid(formula, l, 1) <> qw And Not depth = -1 Then
+                        If Mid(formula, l, 1) <> listSeparator And Not depth = -1 Then
                             If param = varCnt Then
                                 extractParameter = extractParameter & Mid(formula, l, 1)
                             End If
                         End If
-                        If Mid(formula, l, 1) = qw And cnt <> 0 Then
+                        If Mid(formula, l, 1) = listSeparator And cnt <> 0 Then
                             If param = varCnt Then
                                 extractParameter = extractParameter & Mid(formula, l, 1)
                             End If
@@ -655,16 +655,16 @@ Partial Public Class AtRiskUtil
 
     ''' <summary>
     ''' Nothing is appended when argument is Nothing. With name Nothing the argument is written
-    ''' bare, otherwise as name(argument); either way qw follows.
+    ''' bare, otherwise as name(argument); either way listSeparator follows.
     ''' </summary>
     Public Sub addOptionalArgument(ByRef formula As String, ByRef name As Object, ByRef argument As Object)
 
         If argument Is Nothing Then Exit Sub
 
         If name Is Nothing Then
-            formula = formula & argument.ToString & qw
+            formula = formula & argument.ToString & listSeparator
         Else
-            formula = formula & name.ToString & "(" & argument.ToString & ")" & qw
+            formula = formula & name.ToString & "(" & argument.ToString & ")" & listSeparator
         End If
 
     End Sub
@@ -672,16 +672,16 @@ Partial Public Class AtRiskUtil
     Public Sub addArgument(ByRef formula As String, ByRef name As Object, ByRef argument As String)
 
         If name Is Nothing Then
-            formula = formula & argument & qw
+            formula = formula & argument & listSeparator
         Else
-            formula = formula & name.ToString & "(" & argument.ToString & ")" & qw
+            formula = formula & name.ToString & "(" & argument.ToString & ")" & listSeparator
         End If
 
     End Sub
 
     ''' <summary>
     ''' Writes correlation data to the correlation sheet and appends a sheet-qualified reference to
-    ''' one of its cells, plus qw, to formula. Rows come from the position of the entry in
+    ''' one of its cells, plus listSeparator, to formula. Rows come from the position of the entry in
     ''' correlationmap, so reordering that map moves every later block.
     ''' </summary>
     Public Sub addMRcorrelation(ByRef formula As String, ByRef stringmap As StringMap, ByVal correlationmap As StringMap)
@@ -745,7 +745,7 @@ Partial Public Class AtRiskUtil
             ' corrIndex picks the cell within the row: index 2 in a row starting at A5 gives $B$5.
             totalOffset = CType(stringmap.findElement("corrIndex").ToString, Integer) - 1
 
-            formula = formula & "'" & workSheet.Name & "'!" & tmpRange0.Offset(0, totalOffset).AddressLocal(, , Excel.XlReferenceStyle.xlA1) & qw
+            formula = formula & "'" & workSheet.Name & "'!" & tmpRange0.Offset(0, totalOffset).AddressLocal(, , Excel.XlReferenceStyle.xlA1) & listSeparator
 
         ElseIf stringmap.findElement("corrDepMat") IsNot Nothing Then
 
@@ -794,11 +794,11 @@ Partial Public Class AtRiskUtil
             ' second cell of the same row.
             totalOffset = stringmap.findElement("corrIndex") - 1
 
-            formula = formula & "'" & workSheet.Name & "'!" & tmpRange0.Offset(0, totalOffset).AddressLocal(, , Excel.XlReferenceStyle.xlA1) & qw
+            formula = formula & "'" & workSheet.Name & "'!" & tmpRange0.Offset(0, totalOffset).AddressLocal(, , Excel.XlReferenceStyle.xlA1) & listSeparator
 
         Else
-            ' With no correlation, qw is still appended so the argument slot is kept.
-            formula = formula & qw
+            ' With no correlation, listSeparator is still appended so the argument slot is kept.
+            formula = formula & listSeparator
         End If
 
 
@@ -807,7 +807,7 @@ Partial Public Class AtRiskUtil
     Public Sub addMRShift(ByRef formula As String, ByRef map As StringMap)
 
         If map.findElement("shift") IsNot Nothing Then
-            formula = formula & "VoseShift(" & map.findElement("shift").ToString & ")" & qw
+            formula = formula & "VoseShift(" & map.findElement("shift").ToString & ")" & listSeparator
             ' The key is cleared so the shift is written only once per map.
             map.ClearElement("shift")
         End If

@@ -6,22 +6,22 @@ Partial Public Class AtRiskUtil
     ''' Closes a built call: the trailing list separators are trimmed and ")" is added.
     ''' </summary>
     Public Sub cleanupformula(ByRef formula As String)
-        formula = formula.TrimEnd(qw.ToCharArray()) & ")"
+        formula = formula.TrimEnd(listSeparator.ToCharArray()) & ")"
     End Sub
 
     ''' <summary>
     ''' Adds the bounds that addBounds and addPBounds stored as VoseXBounds and VosePBounds
-    ''' arguments, each followed by qw. An empty bound, which comes back as " ", is left empty.
+    ''' arguments, each followed by listSeparator. An empty bound, which comes back as " ", is left empty.
     ''' </summary>
     Public Sub addMRBounds(ByRef formula As String, ByRef map As StringMap)
 
         If map.findElement("lBound") IsNot Nothing Then
-            formula = formula & "VoseXBounds(" & map.findElement("lBound").ToString.Trim & qw & map.findElement("rBound").ToString.Trim & ")" & qw
+            formula = formula & "VoseXBounds(" & map.findElement("lBound").ToString.Trim & listSeparator & map.findElement("rBound").ToString.Trim & ")" & listSeparator
             map.ClearElement("lBound")
             map.ClearElement("rBound")
         End If
         If map.findElement("lBoundP") IsNot Nothing Then
-            formula = formula & "VosePBounds(" & map.findElement("lBoundP").ToString.Trim & qw & map.findElement("rBoundP").ToString.Trim & ")" & qw
+            formula = formula & "VosePBounds(" & map.findElement("lBoundP").ToString.Trim & listSeparator & map.findElement("rBoundP").ToString.Trim & ")" & listSeparator
             map.ClearElement("lBoundP")
             map.ClearElement("rBoundP")
         End If

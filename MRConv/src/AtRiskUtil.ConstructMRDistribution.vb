@@ -371,7 +371,7 @@ Partial Public Class AtRiskUtil
                     ' The bounds run from the deductible to deductible plus limit. For example,
                     ' deduct 100 and limit 500 give VoseXBounds over 100 to 100+500, which is 600,
                     ' and the next line adds VoseShift(-100), so the payout runs from 0 to 500.
-                    mainfunction += qw + "VoseXBounds(" + ded.ToString() + qw + ded.ToString() + "+" + lim.ToString() + ")" + qw
+                    mainfunction += listSeparator + "VoseXBounds(" + ded.ToString() + listSeparator + ded.ToString() + "+" + lim.ToString() + ")" + listSeparator
                     mainfunction += "VoseShift(-" + ded.ToString() + "))"
                 End If
                 addArgument(formula, Nothing, mainfunction)

@@ -6,7 +6,7 @@ Partial Public Class AtRiskUtil
     Private excelData As ExcelData
     Private convertionSettings As ConvertionSettings
     Private convcell As Excel.Range
-    Private qw As String
+    Private listSeparator As String
     Private arr As Boolean
     Private corrow As Integer
     Private noStandartDistList As List(Of String)
@@ -22,7 +22,7 @@ Partial Public Class AtRiskUtil
         arr = False
         ' Uses the list separator from Excel's regional settings, because that is the character
         ' between function arguments in a formula. Some locales use ";" instead of ",".
-        qw = xlApp.International(Excel.XlApplicationInternational.xlListSeparator).ToString
+        listSeparator = xlApp.International(Excel.XlApplicationInternational.xlListSeparator).ToString
         corrow = 0
         ' Entries are Like patterns for IsLikeOneInList, so each one ends in "(*".
         noStandartDistList = New List(Of String) From {"RiskBetaGeneralAlt(*", "RiskBetaGeneralAltD(*", "RiskBetaSubj(*", "RiskCauchyAlt(*", _

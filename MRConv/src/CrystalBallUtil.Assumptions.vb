@@ -161,7 +161,7 @@ Partial Public Class CrystalBallUtil
                 addPartArgument(uformula, Nothing, "Deg. Freedom", argumentMap, referenceMap, support)
                 AddOperand(uformula, "/(")
                 addPartArgument(uformula, Nothing, "Deg. Freedom", argumentMap, referenceMap, support)
-                AddOperand(uformula, "-2))^(1/2)" & qw)
+                AddOperand(uformula, "-2))^(1/2)" & listSeparator)
                 addArgument(uformula, Nothing, "Deg. Freedom", argumentMap, referenceMap, support)
                 addMRcorrelation(uformula, map, assumptionMap, correlationPositions)
             Case "Hypergeometric"
@@ -257,11 +257,11 @@ Partial Public Class CrystalBallUtil
             curVal = reportrange.Offset(Convert.ToInt32(map.findElement("reportrow")) + rownum, 4).Text.ToString
             reportrange.Offset(Convert.ToInt32(map.findElement("reportrow")) + rownum, 4).NumberFormat = keepitgoes
             ' Drops one leading character, such as a currency sign, when the rest is numeric; for
-            ' example "€12.5" becomes "12.5". qw is then removed so a value cannot split the
+            ' example "€12.5" becomes "12.5". listSeparator is then removed so a value cannot split the
             ' argument list.
             If Not (IsNumeric(curVal)) And IsNumeric(Mid(curVal, 2)) Then curVal = Mid(curVal, 2)
             If startsWith(curVal, "$") Then curVal = Mid(curVal, 2)
-            curVal = Replace(curVal, qw, "")
+            curVal = Replace(curVal, listSeparator, "")
 skipover:
             ' Each pass stores the current row's argument, moves reportrow down one and reads the
             ' next row. A blank name in column C ends the assumption, so reportrow advances by one
@@ -269,10 +269,10 @@ skipover:
             While curRef <> "" 'continue processing lines
                 If uformula = "" Then
                     argumentMap.addElement(curRef, curVal)
-                    arguments = arguments & qw & curVal
+                    arguments = arguments & listSeparator & curVal
                 Else
                     referenceMap.addElement(curRef, uformula)
-                    arguments = arguments & qw & uformula
+                    arguments = arguments & listSeparator & uformula
                 End If
 
                 ' Str pads a positive number with a leading space, which Convert.ToInt32 accepts
@@ -292,13 +292,13 @@ skipover:
                 reportrange.Offset(Convert.ToInt32(map.findElement("reportrow")) + rownum, 4).NumberFormat = keepitgoes
                 If Not (IsNumeric(curVal)) And IsNumeric(Mid(curVal, 2)) Then curVal = Mid(curVal, 2)
                 If startsWith(curVal, "$") Then curVal = Mid(curVal, 2)
-                curVal = Replace(curVal, qw, "")
+                curVal = Replace(curVal, listSeparator, "")
 existintoformula:
             End While
         End If
-        ' Each argument was appended with a leading qw, so the first character is dropped. This
-        ' only holds while qw is a single character.
-        If InStr(arguments, qw) = 1 Then arguments = Mid(arguments, 2)
+        ' Each argument was appended with a leading listSeparator, so the first character is dropped. This
+        ' only holds while listSeparator is a single character.
+        If InStr(arguments, listSeparator) = 1 Then arguments = Mid(arguments, 2)
 
     End Sub
 

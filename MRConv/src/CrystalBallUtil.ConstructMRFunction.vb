@@ -451,10 +451,10 @@ Partial Public Class CrystalBallUtil
                         arg = "1"
                         addArgument(MRFunction, Nothing, arg)
                         ' The two defect-probability calls are written inline as one argument. i1
-                        ' and i2 are embedded as literal text through CStr, joined with the qw
+                        ' and i2 are embedded as literal text through CStr, joined with the listSeparator
                         ' separator, and given a shift of 0. The pair is then passed as the third
                         ' argument of -VoseNormal(0, 1, ...).
-                        arg = "VoseSixSigmaProbDefectShiftLower(" & stringmap.findElement("range").ToString & qw & CStr(i1) & qw & "0)+VoseSixSigmaProbDefectShiftUpper(" & stringmap.findElement("range").ToString & qw & CStr(i2) & qw & "0)"
+                        arg = "VoseSixSigmaProbDefectShiftLower(" & stringmap.findElement("range").ToString & listSeparator & CStr(i1) & listSeparator & "0)+VoseSixSigmaProbDefectShiftUpper(" & stringmap.findElement("range").ToString & listSeparator & CStr(i2) & listSeparator & "0)"
                         addArgument(MRFunction, Nothing, arg)
 
                     Case "58"
@@ -466,7 +466,7 @@ Partial Public Class CrystalBallUtil
                         addArgument(MRFunction, Nothing, arg)
                         arg = "1"
                         addArgument(MRFunction, Nothing, arg)
-                        arg = "VoseSixSigmaProbDefectShiftLower(" & stringmap.findElement("range").ToString & qw & CStr(i1) & qw & "0)+VoseSixSigmaProbDefectShiftUpper(" & stringmap.findElement("range").ToString & qw & CStr(i2) & qw & "0)"
+                        arg = "VoseSixSigmaProbDefectShiftLower(" & stringmap.findElement("range").ToString & listSeparator & CStr(i1) & listSeparator & "0)+VoseSixSigmaProbDefectShiftUpper(" & stringmap.findElement("range").ToString & listSeparator & CStr(i2) & listSeparator & "0)"
                         addArgument(MRFunction, Nothing, arg)
                         ' Only this case sets shift. The rest of this case builds the same formula
                         ' as "57". The shift value is appended as "-shift" after the formula has
@@ -540,7 +540,7 @@ Partial Public Class CrystalBallUtil
 
         ' Order matters here. The separator goes on first, then addMRShift extends the formula
         ' from stringmap, and only after that does cleanupFormula finish it.
-        MRFunction = MRFunction + qw
+        MRFunction = MRFunction + listSeparator
         addMRShift(MRFunction, stringmap)
 
         cleanupFormula(MRFunction)

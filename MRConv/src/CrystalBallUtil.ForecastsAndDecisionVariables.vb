@@ -156,7 +156,7 @@ Partial Public Class CrystalBallUtil
                     name = Mid(name, 2)
                 End If
 
-                name = Replace(name, qw, "")
+                name = Replace(name, listSeparator, "")
 
                 decvarMap.addElement("stepsize", name)
             End If
@@ -244,7 +244,7 @@ Partial Public Class CrystalBallUtil
                 lowBoundf = Mid(lowBoundf, 2)
             End If
 
-            lowBoundf = Replace(lowBoundf, qw, "")
+            lowBoundf = Replace(lowBoundf, listSeparator, "")
 
             decvarMap.addElement("lowBound", lowBoundf)
 
@@ -272,7 +272,7 @@ Partial Public Class CrystalBallUtil
                 highBoundf = Mid(highBoundf, 2)
             End If
 
-            highBoundf = Replace(highBoundf, qw, "")
+            highBoundf = Replace(highBoundf, listSeparator, "")
 
             decvarMap.addElement("highBound", highBoundf)
 
@@ -312,7 +312,7 @@ Partial Public Class CrystalBallUtil
                 addArgument(mrformula, Nothing, "highBound", decvarMap, referenceMap, semaphor)
                 addArgument(mrformula, Nothing, "stepsize", decvarMap, referenceMap, semaphor)
 
-                mrformula = mrformula & "TRUE" & qw
+                mrformula = mrformula & "TRUE" & listSeparator
 
                 type = "Discrete"
 
@@ -323,7 +323,7 @@ Partial Public Class CrystalBallUtil
                 addArgument(mrformula, Nothing, "lowBound", decvarMap, referenceMap, semaphor)
                 addArgument(mrformula, Nothing, "highBound", decvarMap, referenceMap, semaphor)
 
-                mrformula = mrformula & "TRUE" & qw
+                mrformula = mrformula & "TRUE" & listSeparator
 
                 type = "Continuous"
 

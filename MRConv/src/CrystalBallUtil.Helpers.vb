@@ -100,11 +100,11 @@ Partial Public Class CrystalBallUtil
             arg = argumentMap.findElement(argName)
         End If
         If IsNothing(name) Then
-            ' Every argument is followed by qw; cleanupFormula removes the last one.
-            formula = formula + arg.ToString + qw
+            ' Every argument is followed by listSeparator; cleanupFormula removes the last one.
+            formula = formula + arg.ToString + listSeparator
             Return
         End If
-        formula = formula + name.ToString + "(" + arg.ToString + ")" + qw
+        formula = formula + name.ToString + "(" + arg.ToString + ")" + listSeparator
     End Sub
 
     'Check arguments and add it to formula string
@@ -122,7 +122,7 @@ Partial Public Class CrystalBallUtil
             arg = argumentMap.findElement(argName)
         End If
         If IsNothing(name) Then
-            ' No trailing qw is added, so AddOperand can join parts into one expression.
+            ' No trailing listSeparator is added, so AddOperand can join parts into one expression.
             formula = formula + arg.ToString
             Return
         End If
@@ -156,10 +156,10 @@ Partial Public Class CrystalBallUtil
             End Select
         End If
         If IsNothing(name) Then
-            formula = formula + arg + qw
+            formula = formula + arg + listSeparator
             Return
         End If
-        formula = formula + name.ToString + "(" + arg + ")" + qw
+        formula = formula + name.ToString + "(" + arg + ")" + listSeparator
     End Sub
 
     Public Function argumentExists(ByVal argmap As StringMap, ByVal refmap As StringMap, ByVal name As String) As Boolean
@@ -175,13 +175,13 @@ Partial Public Class CrystalBallUtil
     Public Function createValuesArray(ByVal min As String, ByVal max As String) As String
         Dim formula As String = "{"
         While Convert.ToInt32(min) <= Convert.ToInt32(max)
-            formula += min + qw
-            ' Str adds a leading space to non-negative numbers, so min 1 and max 3 give "{1" qw "
-            ' 2" qw " 3}"; min greater than max gives "{}". A max equal to Integer.MaxValue
+            formula += min + listSeparator
+            ' Str adds a leading space to non-negative numbers, so min 1 and max 3 give "{1" listSeparator "
+            ' 2" listSeparator " 3}"; min greater than max gives "{}". A max equal to Integer.MaxValue
             ' overflows the increment.
             min = Str(Convert.ToInt32(min) + 1)
         End While
-        trimSymbol(formula, qw)
+        trimSymbol(formula, listSeparator)
         formula += "}"
 
         Return formula
@@ -206,7 +206,7 @@ Partial Public Class CrystalBallUtil
 
     'Trims the comma from formula string and adds closing parenthesis
     Public Sub cleanupFormula(ByRef formula As String)
-        trimSymbol(formula, qw)
+        trimSymbol(formula, listSeparator)
         formula = formula + ")"
     End Sub
 
@@ -214,22 +214,22 @@ Partial Public Class CrystalBallUtil
     Public Sub addMRShift(ByRef formula As String, ByVal map As StringMap)
         ' VoseShift is appended only when the map has a shift entry.
         If Not IsNothing(map.findElement("shift")) Then
-            formula = formula + "VoseShift(" + map.findElement("shift").ToString() + ")" + qw
+            formula = formula + "VoseShift(" + map.findElement("shift").ToString() + ")" + listSeparator
         End If
     End Sub
 
     'This function adds MRcorrelations to formula if necessary
     Public Sub addMRcorrelation(ByRef formula As String, ByVal map As StringMap, ByVal stringmap As StringMap, ByVal correlationMap As StringMap)
         Dim ws As Microsoft.Office.Interop.Excel.Worksheet = excelData.getInputWorkbook.ActiveSheet
-        ' Without a correlation for this cell only qw is appended, so later argument positions
+        ' Without a correlation for this cell only listSeparator is appended, so later argument positions
         ' stay the same.
         If Not correlationMap.contains("='" + map.findElement("wsname").ToString + "'!" + stringmap.findElement("cell").ToString) Then
-            formula = formula + qw
+            formula = formula + listSeparator
             Return
         End If
         ' The entry goes in row getSize + 3, in the column matching the key's index; with size 3
         ' and index 2 the offset is (5, 1), giving $B$6 on the correlation sheet.
-        formula = formula + excelData.getCorrelationSheet.Name + "!" + ws.Range("a1").Offset(correlationMap.getSize + 2, correlationMap.getElementIndex("='" + map.findElement("wsname").ToString + "'!" + stringmap.findElement("cell").ToString) - 1).Address + qw
+        formula = formula + excelData.getCorrelationSheet.Name + "!" + ws.Range("a1").Offset(correlationMap.getSize + 2, correlationMap.getElementIndex("='" + map.findElement("wsname").ToString + "'!" + stringmap.findElement("cell").ToString) - 1).Address + listSeparator
     End Sub
 
     'This function creates empty correlation Sheet
@@ -347,7 +347,7 @@ L0:
         If i = 0 Then
             Return r
         End If
-        ' Walks the text after the first "(", splitting on qw only at paren and brace depth zero
+        ' Walks the text after the first "(", splitting on listSeparator only at paren and brace depth zero
         ' and outside double quotes; s is the 1-based index of the current argument.
         While s <= param And f <= Len(formula) And bl
             If Mid(formula, f, 1) = """" Then
@@ -371,7 +371,7 @@ L0:
             End If
             If Not (str) Then
                 If (p = 0 And a = 0) Then
-                    If Mid(formula, f, 1) = qw Then
+                    If Mid(formula, f, 1) = listSeparator Then
                         s = s + 1
                     End If
                 End If
@@ -395,12 +395,12 @@ L0:
                 If Not (p = 0 Or p = -1 Or s <> param) Then
                     r = r + Mid(formula, f, 1)
                 Else
-                    If Not (Mid(formula, f, 1) = qw Or p = -1 Or param <> s) Then
+                    If Not (Mid(formula, f, 1) = listSeparator Or p = -1 Or param <> s) Then
                         r = r + Mid(formula, f, 1)
                     End If
-                    ' A qw nested inside braces stays part of the argument, so an array constant
+                    ' A listSeparator nested inside braces stays part of the argument, so an array constant
                     ' is returned whole.
-                    If Mid(formula, f, 1) = qw And Not (a = 0 Or param <> s) Then
+                    If Mid(formula, f, 1) = listSeparator And Not (a = 0 Or param <> s) Then
                         r = r + Mid(formula, f, 1)
                     End If
                 End If
@@ -419,10 +419,10 @@ L0:
     Public Sub addArgument(ByRef formula As String, ByRef name As Object, ByRef argument As String)
         ' Unlike the overload above, no existence check and no semaphor signal.
         If name Is Nothing Then
-            formula = formula + argument + qw
+            formula = formula + argument + listSeparator
             Return
         End If
-        formula = formula + name.ToString + "(" + argument.ToString + ")" + qw
+        formula = formula + name.ToString + "(" + argument.ToString + ")" + listSeparator
     End Sub
 
 

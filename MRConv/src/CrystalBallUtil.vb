@@ -7,7 +7,7 @@ Partial Public Class CrystalBallUtil
     Private convertionSettings As ConvertionSettings
     Private xlApp As Microsoft.Office.Interop.Excel.Application
     Private reportModel As ReportModel
-    Private qw As String
+    Private listSeparator As String
     Private convcount As Integer
     Private arguments As String
 
@@ -19,7 +19,7 @@ Partial Public Class CrystalBallUtil
         Try
             xlApp = app
             ' This is the list separator from the current regional settings.
-            qw = xlApp.International(Microsoft.Office.Interop.Excel.XlApplicationInternational.xlListSeparator).ToString
+            listSeparator = xlApp.International(Microsoft.Office.Interop.Excel.XlApplicationInternational.xlListSeparator).ToString
             convcount = 0
         Catch ex As Exception
             MsgBox(GetLS("Error loading Excel"), MsgBoxStyle.Exclamation)
