@@ -27,9 +27,9 @@ Public Class ATRISKForm
 
         ' GetActiveObject throws if no Excel instance is running; only a missing active workbook
         ' is reported through the message box.
-        Dim MyOF As Excel.Application = GetExcel()
+        Dim xlApp As Excel.Application = GetExcel()
 
-        If (MyOF.ActiveWorkbook Is Nothing) Then
+        If (xlApp.ActiveWorkbook Is Nothing) Then
             MsgBox(Localization.GetLS("Open any existing Workbook to use ModelRisk Conversion Tools"))
             Return False
         End If
@@ -40,13 +40,13 @@ Public Class ATRISKForm
     Private Sub convertBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles convertBtn.Click
         Activate()
 
-        Dim MyOF As Excel.Application = GetExcel()
-        Dim calcState As Excel.XlCalculation = MyOF.Calculation
+        Dim xlApp As Excel.Application = GetExcel()
+        Dim calcState As Excel.XlCalculation = xlApp.Calculation
         ' Manual calculation stays on for the whole conversion; calcState is put back once both
         ' branches have finished.
-        MyOF.Calculation = Excel.XlCalculation.xlCalculationManual
+        xlApp.Calculation = Excel.XlCalculation.xlCalculationManual
 
-        Dim MyEx As ExcelData = New ExcelData()
+        Dim excelData As ExcelData = New ExcelData()
         Dim mySettings As ConvertionSettings = New ConvertionSettings()
 
 
@@ -83,26 +83,26 @@ Public Class ATRISKForm
                 mySettings.setSkipForecasts(forecastCheck.Checked)
                 mySettings.setSkipDecVariables(decisionVariablesCheck.Checked)
 
-                Dim MyCB As CrystalBallUtil = New CrystalBallUtil(mySettings, MyEx, MyOF)
+                Dim crystalBallUtil As CrystalBallUtil = New CrystalBallUtil(mySettings, excelData, xlApp)
                 ' The form closes before the long conversion runs. The settings already hold their
                 ' own references to NwName and ext, so FormClosed setting the fields to Nothing
                 ' does not change them.
                 Me.Close()
-                MyCB.startCrystalBallConversion()
+                crystalBallUtil.startCrystalBallConversion()
 
             End If
 
             If AtRiskConv = True Then
-                Dim MyAR As Launcher = New Launcher(mySettings, MyEx, MyOF)
+                Dim launcher As Launcher = New Launcher(mySettings, excelData, xlApp)
                 Me.Close()
-                MyAR.launchAtRiskConvertion()
+                launcher.launchAtRiskConvertion()
 
             End If
 
-            If MyOF.DisplayStatusBar = False Then
-                MyOF.DisplayStatusBar = True
+            If xlApp.DisplayStatusBar = False Then
+                xlApp.DisplayStatusBar = True
             End If
-            MyOF.Calculation = calcState
+            xlApp.Calculation = calcState
 
         Catch ex As Exception
 
@@ -110,8 +110,8 @@ Public Class ATRISKForm
             ' not leave it open.
             If Launcher.m_bUseProgress Then ConversionProgress.CloseProgressWindow()
 
-            MyOF.Calculation = calcState
-            MyOF.ScreenUpdating = True
+            xlApp.Calculation = calcState
+            xlApp.ScreenUpdating = True
             MsgBox(ex.Message)
         End Try
 
@@ -120,16 +120,16 @@ Public Class ATRISKForm
     Private Sub ATRISKForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Activate()
 
-        Dim MyOF As Excel.Application = GetExcel()
+        Dim xlApp As Excel.Application = GetExcel()
 
-        If (MyOF.ActiveWorkbook Is Nothing) Then
+        If (xlApp.ActiveWorkbook Is Nothing) Then
             MsgBox(Localization.GetLS("Open any existing Workbook to use ModelRisk Conversion Tools"))
             ' On this early exit NwName and ext stay Nothing, and the controls keep their designer
             ' texts.
             Exit Sub
         End If
 
-        Dim fullName As String = MyOF.ActiveWorkbook.Name
+        Dim fullName As String = xlApp.ActiveWorkbook.Name
         ' This local shadows the String field ext, which is why the field is written as Me.ext
         ' below.
         Dim ext As Integer
@@ -145,12 +145,12 @@ Public Class ATRISKForm
         ' Mid is 1-based, so this keeps the first Length - ext characters. Example: "Model.xls"
         ' has ext = 4 and gives "Model Converted".
         NewName.Text = Mid(fullName, 1, fullName.Length - ext) + " " + Localization.GetLS("Converted")
-        NwName = Mid(MyOF.ActiveWorkbook.FullName, 1, MyOF.ActiveWorkbook.FullName.Length - ext) + " " + Localization.GetLS("Converted")
+        NwName = Mid(xlApp.ActiveWorkbook.FullName, 1, xlApp.ActiveWorkbook.FullName.Length - ext) + " " + Localization.GetLS("Converted")
 
         ' This skips the dot and keeps the rest of FullName. Example: "C:\d\Model.xls" is 14 long,
         ' so it starts at position 12 and gives "xls". With no dot, it starts past the end and
         ' gives "", so "xlsx" is used.
-        Me.ext = Mid(MyOF.ActiveWorkbook.FullName, (MyOF.ActiveWorkbook.FullName.Length - ext + 2))
+        Me.ext = Mid(xlApp.ActiveWorkbook.FullName, (xlApp.ActiveWorkbook.FullName.Length - ext + 2))
         If Me.ext = "" Then Me.ext = "xlsx"
 
         ' Setting Checked to True when it is already True raises no CheckedChanged event, so the
@@ -215,14 +215,14 @@ Public Class ATRISKForm
         Activate()
 
         Try
-            Dim MyOF As Excel.Application = GetExcel()
+            Dim xlApp As Excel.Application = GetExcel()
 
             If AtRiskConv = True Then
                 ' Any failure of the macro call, not only a missing file, ends in the same
                 ' message.
-                MyOF.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\AtRISK_model_converter.htm")
+                xlApp.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\AtRISK_model_converter.htm")
             Else
-                MyOF.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\Crystal_Ball_model_converter.htm")
+                xlApp.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\Crystal_Ball_model_converter.htm")
             End If
         Catch ex As Exception
 
