@@ -12,30 +12,30 @@ Public Class reportForm
         ' Each column binds to a ReportItem property through DataPropertyName, so these strings
         ' must match worksheet, cell, oldformula, newformula and comment exactly. The converted
         ' property is not shown.
-        Dim dict1 As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        dict1.DataPropertyName = "worksheet"
-        dict1.Name = Localization.GetLS("Worksheet name")
-        Me.DataGridView1.Columns.Add(dict1)
+        Dim worksheetColumn As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        worksheetColumn.DataPropertyName = "worksheet"
+        worksheetColumn.Name = Localization.GetLS("Worksheet name")
+        Me.DataGridView1.Columns.Add(worksheetColumn)
 
-        Dim dict2 As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        dict2.DataPropertyName = "cell"
-        dict2.Name = Localization.GetLS("Cell location")
-        DataGridView1.Columns.Add(dict2)
+        Dim cellColumn As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        cellColumn.DataPropertyName = "cell"
+        cellColumn.Name = Localization.GetLS("Cell location")
+        DataGridView1.Columns.Add(cellColumn)
 
-        Dim dict3 As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        dict3.DataPropertyName = "oldformula"
-        dict3.Name = Localization.GetLS("Original")
-        Me.DataGridView1.Columns.Add(dict3)
+        Dim originalColumn As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        originalColumn.DataPropertyName = "oldformula"
+        originalColumn.Name = Localization.GetLS("Original")
+        Me.DataGridView1.Columns.Add(originalColumn)
 
-        Dim dict4 As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        dict4.DataPropertyName = "newformula"
-        dict4.Name = Localization.GetLS("Converted")
-        Me.DataGridView1.Columns.Add(dict4)
+        Dim convertedColumn As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        convertedColumn.DataPropertyName = "newformula"
+        convertedColumn.Name = Localization.GetLS("Converted")
+        Me.DataGridView1.Columns.Add(convertedColumn)
 
-        Dim dict5 As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        dict5.DataPropertyName = "comment"
-        dict5.Name = Localization.GetLS("Convertion comments")
-        Me.DataGridView1.Columns.Add(dict5)
+        Dim commentColumn As System.Windows.Forms.DataGridViewColumn = New System.Windows.Forms.DataGridViewTextBoxColumn()
+        commentColumn.DataPropertyName = "comment"
+        commentColumn.Name = Localization.GetLS("Convertion comments")
+        Me.DataGridView1.Columns.Add(commentColumn)
 
         ' Automatic columns are turned off so the grid shows only the five columns above, not one
         ' per public property.
