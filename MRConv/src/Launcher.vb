@@ -62,21 +62,21 @@ Public Class Launcher
         formulaCounter = 0
         closeAfterSave = False
 
-        Dim nType As Object
-        nType = Nothing
+        Dim comment As Object
+        comment = Nothing
 
-        Dim aAllCells As Long
+        Dim aAllRows As Long
         ' Fallback size, used only if the row or column count below throws: 10000 by 10000, which
         ' gives 100,000,000 cells.
-        aAllCells = 10000
+        aAllRows = 10000
         Dim aAllColumns As Long
         aAllColumns = 10000
-        Dim aCellsCount As Long = aAllCells * aAllColumns
+        Dim aCellsCount As Long = aAllRows * aAllColumns
         Try
             'get actual cell count
-            aAllCells = activeRange.Rows.Count
+            aAllRows = activeRange.Rows.Count
             aAllColumns = activeRange.Columns.Count
-            aCellsCount = aAllCells * aAllColumns
+            aCellsCount = aAllRows * aAllColumns
         Catch ex As Exception
 
         End Try
@@ -208,17 +208,17 @@ Public Class Launcher
                             End If
                             ' Counts only cells whose new formula was written.
                             currentline = currentline + 1
-                            nType = m_stringMap.findElement("comment")
-                            If Not IsNothing(nType) Then rItem.comment = nType.ToString
+                            comment = m_stringMap.findElement("comment")
+                            If Not IsNothing(comment) Then rItem.comment = comment.ToString
                         Catch ex As Exception
                             rItem.comment = Localization.GetLS("Unknown error converting this formula")
                         End Try
                     Else
-                        nType = m_stringMap.findElement("comment")
-                        If IsNothing(nType) Then
+                        comment = m_stringMap.findElement("comment")
+                        If IsNothing(comment) Then
                             rItem.comment = Localization.GetLS("Could not convert formula")
                         Else
-                            rItem.comment = nType.ToString
+                            rItem.comment = comment.ToString
                         End If
                     End If
                     reportModel.addItem(rItem)
@@ -239,7 +239,7 @@ Public Class Launcher
         m_bUseProgress = False
 
         convcell = 0
-        Dim convsheet As Workbook = xlApp.ActiveWorkbook
+        Dim convWorkbook As Workbook = xlApp.ActiveWorkbook
         ' Screen updates are off and the window is minimized while cells are rewritten. The window
         ' state is restored after the progress window closes, and screen updating at the end.
         xlApp.DisplayStatusBar = False
@@ -256,15 +256,15 @@ Public Class Launcher
         If settings.getConvertCurrentSheet() Then
             m_bUseProgress = ConversionProgress.Run(1, xlApp.Hwnd)
 
-            xlSheet = CType(convsheet.ActiveSheet, Worksheet)
+            xlSheet = CType(convWorkbook.ActiveSheet, Worksheet)
             If xlSheet Is Nothing Then
                 MsgBox(Localization.GetLS("There is no active worksheet that can be converted. Open the file to be converted first and then try again"), MsgBoxStyle.Information)
                 Stop
             Else
                 ' The master workbook and current sheet must be set first, because
                 ' createCorrelationSheet and VerifyNamedRanges read them from m_excelData.
-                m_excelData.setMasterWorkbook(convsheet)
-                m_excelData.setCurrentWorksheet(CType(convsheet.ActiveSheet, Worksheet))
+                m_excelData.setMasterWorkbook(convWorkbook)
+                m_excelData.setCurrentWorksheet(CType(convWorkbook.ActiveSheet, Worksheet))
                 m_util.createCorrelationSheet(m_excelData)
                 myRange = m_excelData.getCurrentWorksheet.UsedRange
                 VerifyNamedRanges()
@@ -278,18 +278,18 @@ Public Class Launcher
             End If
         End If
         If settings.getConvertAllWorksheets() Then
-            m_bUseProgress = ConversionProgress.Run(convsheet.Worksheets.Count, xlApp.Hwnd)
+            m_bUseProgress = ConversionProgress.Run(convWorkbook.Worksheets.Count, xlApp.Hwnd)
 
-            m_excelData.setMasterWorkbook(convsheet)
-            m_excelData.setCurrentWorksheet(CType(convsheet.ActiveSheet, Worksheet))
+            m_excelData.setMasterWorkbook(convWorkbook)
+            m_excelData.setCurrentWorksheet(CType(convWorkbook.ActiveSheet, Worksheet))
             m_util.createCorrelationSheet(m_excelData)
 
             VerifyNamedRanges()
             If m_bUseProgress Then
-                ConversionProgress.SetWorksheetsCount(convsheet.Worksheets.Count)
+                ConversionProgress.SetWorksheetsCount(convWorkbook.Worksheets.Count)
             End If
 
-            For Each ws In convsheet.Worksheets
+            For Each ws In convWorkbook.Worksheets
                 Launcher.shNameObserved = ws.Name
                 ' Each sheet is activated and set as current before its cells are converted, since
                 ' the helpers were given the same ExcelData.
@@ -308,7 +308,7 @@ Public Class Launcher
             ConversionProgress.CloseProgressWindow()
         End If
         xlApp.ActiveWindow.WindowState = oldWindowState
-        For Each ws In convsheet.Worksheets
+        For Each ws In convWorkbook.Worksheets
             ' Removes correlation sheets left empty, judged by A1 and B1 only. Any sheet whose
             ' name contains "MRCorrelation" is checked. Alerts are off only around Delete, to skip
             ' the confirmation prompt.
@@ -332,8 +332,8 @@ Public Class Launcher
             End If
             importCounter = 0
             If settings.getloadtoSheet() Then
-                ws = CType(convsheet.Worksheets.Add, Worksheet)
-                For Each xlws As Worksheet In convsheet.Worksheets
+                ws = CType(convWorkbook.Worksheets.Add, Worksheet)
+                For Each xlws As Worksheet In convWorkbook.Worksheets
                     ' Counts existing sheets whose name starts with the report title. Example: if
                     ' "Conversion report" and "Conversion report (1)" are present, the count is 2
                     ' and the new sheet is named "Conversion report (2)".
@@ -341,7 +341,7 @@ Public Class Launcher
                 Next
                 If importCounter > 0 Then
                     ' A number still in use, after an earlier report sheet was deleted, is skipped.
-                    While convsheet.Worksheets.Cast(Of Worksheet).Any(Function(sh) sh.Name = Localization.GetLS("Conversion report") & " (" & importCounter.ToString & ")")
+                    While convWorkbook.Worksheets.Cast(Of Worksheet).Any(Function(sh) sh.Name = Localization.GetLS("Conversion report") & " (" & importCounter.ToString & ")")
                         importCounter += 1
                     End While
                     ws.Name = Localization.GetLS("Conversion report") & " (" & importCounter.ToString & ")"
@@ -391,7 +391,7 @@ Public Class Launcher
             If Not settings.getConvertedName() = "" Then
                 Try
                     xlApp.DisplayAlerts = False
-                    convsheet.SaveAs(settings.getConvertedName() & "." & settings.getConvertedExt())
+                    convWorkbook.SaveAs(settings.getConvertedName() & "." & settings.getConvertedExt())
                     xlApp.DisplayAlerts = True
                 Catch ex As Exception
                     xlApp.DisplayAlerts = True
