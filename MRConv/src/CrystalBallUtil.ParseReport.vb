@@ -32,11 +32,11 @@ Partial Public Class CrystalBallUtil
 
 
         Dim reportmap As New StringMap
-        Dim decisionmap As StringMap
+        Dim forecastmap As StringMap
         Dim assumptionmap As StringMap
         Dim decvarmap As StringMap
         Dim executionmap As StringMap
-        Dim minimummap As StringMap
+        Dim referencemap As StringMap
         Dim paramap As StringMap
         Dim correlationMap As ThirdStringMap
 
@@ -123,13 +123,13 @@ Partial Public Class CrystalBallUtil
                         ' Forecasts are converted only when getSkipForecasts returns True. The
                         ' same holds for the flags of the other two categories.
                         If convertionSettings.getSkipForecasts Then
-                            decisionmap = New StringMap
-                            detectForecastName(reportmap, decisionmap)
-                            detectCellName(reportmap, decisionmap)
-                            decisionmap.addElement("formula", getRawCellFormula(reportmap.findElement("wbname").ToString, _
+                            forecastmap = New StringMap
+                            detectForecastName(reportmap, forecastmap)
+                            detectCellName(reportmap, forecastmap)
+                            forecastmap.addElement("formula", getRawCellFormula(reportmap.findElement("wbname").ToString, _
                                                                                 reportmap.findElement("wsname").ToString, _
-                                                                                decisionmap.findElement("cell").ToString))
-                            createMROutput(reportmap, decisionmap)
+                                                                                forecastmap.findElement("cell").ToString))
+                            createMROutput(reportmap, forecastmap)
                         End If
                     ' Continuation rows need no action here.
                     Case "forecast_c"
@@ -138,7 +138,7 @@ Partial Public Class CrystalBallUtil
                         If convertionSettings.getSkipAssumptions Then
                             assumptionmap = New StringMap
                             paramap = New StringMap
-                            minimummap = New StringMap
+                            referencemap = New StringMap
 
                             'detect Assumption Type and Name
                             detectAssumptionType(reportmap, assumptionmap)
@@ -147,7 +147,7 @@ Partial Public Class CrystalBallUtil
                             detectCellName(reportmap, assumptionmap)
 
                             parseAssumptionArguments(reportmap, temp, paramap, _
-                                                     minimummap, assumptionmap.findElement("cell").ToString)
+                                                     referencemap, assumptionmap.findElement("cell").ToString)
 
 
                             ' This must come after the argument parsing. parseCorrelation moves
@@ -157,21 +157,21 @@ Partial Public Class CrystalBallUtil
 
 
                             createMRdistribution(reportmap, assumptionmap, paramap, _
-                                                 minimummap, correlationPositions)
+                                                 referencemap, correlationPositions)
                         End If
                     Case "assumption_c"
                     Case "decvar"
                         If convertionSettings.getSkipDecVariables Then
                             decvarmap = New StringMap
-                            minimummap = New StringMap
+                            referencemap = New StringMap
 
                             detectDecvarName(reportmap, decvarmap)
-                            detectDecvarBounds(reportmap, decvarmap, minimummap)
+                            detectDecvarBounds(reportmap, decvarmap, referencemap)
                             detectDecvarType(reportmap, decvarmap)
-                            detectDevarStepsize(reportmap, decvarmap, minimummap)
+                            detectDevarStepsize(reportmap, decvarmap, referencemap)
                             detectCellName(reportmap, decvarmap)
 
-                            createMRdecvar(reportmap, decvarmap, minimummap)
+                            createMRdecvar(reportmap, decvarmap, referencemap)
                         End If
                     Case "decvar_c"
                 End Select
