@@ -54,9 +54,9 @@ Public Class Localization
         Dim key As String
         Dim value As String
         Dim StrE As String = ""
-        Dim ach As Char() = New [Char](2) {}
-        ach(0) = System.Convert.ToChar(13)
-        ach(1) = System.Convert.ToChar(10)
+        Dim lineBreaks As Char() = New [Char](2) {}
+        lineBreaks(0) = System.Convert.ToChar(13)
+        lineBreaks(1) = System.Convert.ToChar(10)
 
         localePath = My.Application.Info.DirectoryPath & "\Localization\" & language & ".lng"
         ' Entries of a language loaded before are dropped, so they cannot win over this one's.
@@ -94,8 +94,8 @@ Public Class Localization
 
             ' Line breaks from the file surround keys and values, so CR and LF are trimmed from
             ' both ends.
-            key = key.Trim(ach)
-            value = value.Trim(ach)
+            key = key.Trim(lineBreaks)
+            value = value.Trim(lineBreaks)
             ' The first entry for a key wins, and later duplicates are ignored.
             If dictionary.TryGetValue(key, StrE) Then
                 'already added this value to the dict   
