@@ -334,82 +334,82 @@ L0:
     'Method which extracts parameters from MR formulas
     Public Function extractParameter(ByRef formula As String, ByRef param As Integer)
         Dim i As Integer
-        Dim f As Integer = 0
-        Dim s As Integer = 1
-        Dim p As Integer = 0
-        Dim a As Integer = 0
-        Dim r As String = ""
-        Dim str As Boolean = False
-        Dim bl As Boolean = True
+        Dim pos As Integer = 0
+        Dim argIndex As Integer = 1
+        Dim parenDepth As Integer = 0
+        Dim braceDepth As Integer = 0
+        Dim result As String = ""
+        Dim inQuotes As Boolean = False
+        Dim scanning As Boolean = True
         'Find Start
         i = InStr(formula, "(") 'get Start of formula
-        f = i + 1
+        pos = i + 1
         If i = 0 Then
-            Return r
+            Return result
         End If
         ' Walks the text after the first "(", splitting on listSeparator only at paren and brace depth zero
-        ' and outside double quotes; s is the 1-based index of the current argument.
-        While s <= param And f <= Len(formula) And bl
-            If Mid(formula, f, 1) = """" Then
-                If str Then
-                    str = False
+        ' and outside double quotes; argIndex is the 1-based index of the current argument.
+        While argIndex <= param And pos <= Len(formula) And scanning
+            If Mid(formula, pos, 1) = """" Then
+                If inQuotes Then
+                    inQuotes = False
                 Else
-                    str = True
+                    inQuotes = True
                 End If
             End If
-            If Not (Mid(formula, f, 1) <> "(" Or str) Then
-                p = p + 1
+            If Mid(formula, pos, 1) = "(" And Not inQuotes Then
+                parenDepth = parenDepth + 1
             End If
-            If Not (Mid(formula, f, 1) <> "{" Or str) Then
-                a = a + 1
+            If Mid(formula, pos, 1) = "{" And Not inQuotes Then
+                braceDepth = braceDepth + 1
             End If
-            If Not (Mid(formula, f, 1) <> ")" Or str) Then
-                p = p - 1
+            If Mid(formula, pos, 1) = ")" And Not inQuotes Then
+                parenDepth = parenDepth - 1
             End If
-            If Not (Mid(formula, f, 1) <> "}" Or str) Then
-                a = a - 1
+            If Mid(formula, pos, 1) = "}" And Not inQuotes Then
+                braceDepth = braceDepth - 1
             End If
-            If Not (str) Then
-                If (p = 0 And a = 0) Then
-                    If Mid(formula, f, 1) = listSeparator Then
-                        s = s + 1
+            If Not inQuotes Then
+                If (parenDepth = 0 And braceDepth = 0) Then
+                    If Mid(formula, pos, 1) = listSeparator Then
+                        argIndex = argIndex + 1
                     End If
                 End If
             End If
 
 
-            If str Then
-                If s = param Then
-                    r = r + Mid(formula, f, 1)
+            If inQuotes Then
+                If argIndex = param Then
+                    result = result + Mid(formula, pos, 1)
                 End If
             Else
                 ' Once past the wanted argument, an empty one becomes a single space, so "" means
                 ' the argument was never reached.
-                If s > param And r = "" Then
-                    r = " "
+                If argIndex > param And result = "" Then
+                    result = " "
                 End If
                 ' Depth -1 is the closing parenthesis of the outer call, which ends the scan.
-                If p = -1 Then
-                    bl = False
+                If parenDepth = -1 Then
+                    scanning = False
                 End If
-                If Not (p = 0 Or p = -1 Or s <> param) Then
-                    r = r + Mid(formula, f, 1)
+                If parenDepth <> 0 And parenDepth <> -1 And argIndex = param Then
+                    result = result + Mid(formula, pos, 1)
                 Else
-                    If Not (Mid(formula, f, 1) = listSeparator Or p = -1 Or param <> s) Then
-                        r = r + Mid(formula, f, 1)
+                    If Mid(formula, pos, 1) <> listSeparator And parenDepth <> -1 And param = argIndex Then
+                        result = result + Mid(formula, pos, 1)
                     End If
                     ' A listSeparator nested inside braces stays part of the argument, so an array constant
                     ' is returned whole.
-                    If Mid(formula, f, 1) = listSeparator And Not (a = 0 Or param <> s) Then
-                        r = r + Mid(formula, f, 1)
+                    If Mid(formula, pos, 1) = listSeparator And braceDepth <> 0 And param = argIndex Then
+                        result = result + Mid(formula, pos, 1)
                     End If
                 End If
 
             End If
 
-            f = f + 1
+            pos = pos + 1
         End While
-        Return r
+        Return result
     End Function
 
     Public Sub addStringParameter(ByRef map As StringMap, ByRef formula As String, ByRef param As Integer, ByRef name As String)
