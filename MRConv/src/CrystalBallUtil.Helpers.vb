@@ -260,16 +260,16 @@ Partial Public Class CrystalBallUtil
         ' Alerts are off so Delete does not ask for confirmation.
         xlApp.DisplayAlerts = False
 
-        ' Any error jumps to L0 so alerts are always switched back on.
-        On Error GoTo L0
+        ' Any error jumps to restoreAlerts so alerts are always switched back on.
+        On Error GoTo restoreAlerts
 
         Dim s As Microsoft.Office.Interop.Excel.Worksheet
         For Each s In xlApp.ActiveWorkbook.Worksheets
-            If s.Name = excelData.getConversionReportName.ToString Then
+            If s.Name = excelData.getConversionReportName Then
                 s.Delete()
             End If
         Next
-L0:
+restoreAlerts:
         On Error GoTo 0
 
         xlApp.Application.DisplayAlerts = True
