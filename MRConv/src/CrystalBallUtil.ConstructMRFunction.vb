@@ -75,8 +75,8 @@ Partial Public Class CrystalBallUtil
 
                 arg1 = stringmap.findElement("min").ToString
                 arg2 = stringmap.findElement("max").ToString
-                wbname = excelData.getInputWorkbook().Name.ToString
-                wkshtname = excelData.getCurrentWorksheet().Name.ToString
+                wbname = excelData.getInputWorkbook().Name
+                wkshtname = excelData.getCurrentWorksheet().Name
                 ' A min or max that is not numeric is taken as a cell reference. It is replaced by
                 ' that cell's raw content from the input workbook's current worksheet, not from
                 ' the sheet that holds location.

@@ -241,13 +241,13 @@ Partial Public Class CrystalBallUtil
         If WorksheetExists(wb, "MRCorrelation") Then
             ' Picks the first free MRCorrelationN so an existing correlation sheet is never
             ' reused.
-            While WorksheetExists(wb, "MRCorrelation" + CStr(i) + "")
+            While WorksheetExists(wb, "MRCorrelation" + CStr(i))
                 i += 1
             End While
             s = wb.Sheets.Add
             excelData.setCorrelationSheet(s)
             s = wb.ActiveSheet
-            s.Name = "MRCorrelation" + CStr(i) + ""
+            s.Name = "MRCorrelation" + CStr(i)
         Else
             s = wb.Sheets.Add
             excelData.setCorrelationSheet(s)
