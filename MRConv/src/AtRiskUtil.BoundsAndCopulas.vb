@@ -37,7 +37,7 @@ Partial Public Class AtRiskUtil
     Public Sub createMRCopulas()
 
         Dim workSheet As Excel.Worksheet = excelData.getCorrelationSheet()
-        Dim used As Excel.Range = excelData.getCorrelationSheet().UsedRange
+        Dim used As Excel.Range = workSheet.UsedRange
 
         For row As Integer = used.Row To used.Row + used.Rows.Count - 1
             Dim first As Excel.Range = workSheet.Range("A" & row)
